@@ -123,8 +123,8 @@ Partial Public Class IxtaRelSO
 
         ' These lists match CapRecLeft90, CapRecRight90 and CapRecRotate180 being True. The slip
         ' lists below are empty to match the slip capabilities being False.
-        Me.Properties.RecBarCodeRotationList = New Rotation() {Rotation.Left90, Rotation.Normal, Rotation.Right90, Rotation.Rotate180}
-        Me.Properties.RecBitmapRotationList = New Rotation() {Rotation.Left90, Rotation.Normal, Rotation.Right90, Rotation.Rotate180}
+        Me.Properties.RecBarCodeRotationList = New Rotation() {Microsoft.PointOfService.Rotation.Left90, Microsoft.PointOfService.Rotation.Normal, Microsoft.PointOfService.Rotation.Right90, Microsoft.PointOfService.Rotation.Rotate180}
+        Me.Properties.RecBitmapRotationList = New Rotation() {Microsoft.PointOfService.Rotation.Left90, Microsoft.PointOfService.Rotation.Normal, Microsoft.PointOfService.Rotation.Right90, Microsoft.PointOfService.Rotation.Rotate180}
         RecCurrentCartridgeVal = PrinterColors.None    ' valid receipt cartridge color.
 
         Me.Properties.RecEmpty = False        ' paper is present in the receipt station.
@@ -649,6 +649,14 @@ Partial Public Class IxtaRelSO
             ' Only "enabled" (any case) turns logging on. Any error reading the property gives
             ' False.
             Return GetConfigurationProperty("loggingCommunication").ToLower = "enabled"
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
+    Public Function getLoggingOtherFromConfiguration() As Boolean
+        Try
+            Return GetConfigurationProperty("loggingOther").ToLower = "enabled"
         Catch ex As Exception
             Return False
         End Try
