@@ -11,7 +11,7 @@ Imports System.io.Ports
 Imports System.IO.BinaryWriter
 Imports System.math
 
-<ServiceObject("PosPrinter", "TelviVel", "Raltefen 426 438 Pos Printer SO", 1, 14)>
+<ServiceObject("PosPrinter", "ObtaDexPrinter", "Raltefen 426 438 Pos Printer SO", 1, 14)>
 Partial Public Class IxtaRelSO
     Inherits PosPrinterBase
 
