@@ -251,7 +251,7 @@ Partial Public Class IxtaRelSO
                     Dim EEC As String = ""
                     Dim rows As Integer = LDS2POSBarCodeConverter.PDF417VerticalScale(symbology)
                     If rows < 1 Then rows = 1
-                    Dim columns As Integer = LDS2POSBarCodeConverter.PDF417VerticalScale(symbology)
+                    Dim columns As Integer = LDS2POSBarCodeConverter.PDF417HorizontalScale(symbology)
                     If columns < 1 Then columns = 1
                     Dim codeword As Integer = LDS2POSBarCodeConverter.PDF417Codewords(symbology)
                     ' A codeword count outside 1–30 falls back to 3. An ECC number above 8 is left

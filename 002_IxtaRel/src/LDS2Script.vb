@@ -202,7 +202,7 @@ Public Class LDS2Script
                 Dim isNewUnit As Boolean = False
                 ' "2" selects millimeters and any other value selects inches. Conversion runs only
                 ' when the unit actually changes.
-                If command.Replace("^D564)", "") = "2" Then
+                If command.Replace("^D564)", "").Trim() = "2" Then
 
                     If _printer.lds2Units = LDS2POSUnitConverter.LDS2Measurement.Inches Then
                         isNewUnit = True
