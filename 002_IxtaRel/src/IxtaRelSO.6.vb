@@ -21,7 +21,7 @@ Partial Public Class IxtaRelSO
         Try
 
             If (data.terminator = "E") Then
-                DirectIO(1, 1, data.dataAfterTerminator)
+                DirectIO(0, 1, data.dataAfterTerminator)
             ElseIf (data.terminator = "fT") Then
                 'Font Typeface
                 Dim newFontNum As Integer = CInt(data.decimalData)
@@ -282,8 +282,8 @@ Partial Public Class IxtaRelSO
 
     Private Function updateFilesLists() As DirectIOData
         writer.WriteOther(getTimeNowString() & ": updateFilesLists" & Environment.NewLine)
-        ' The in-line start time and timeout are stamped before the query and again before
-        ' returning, so the final stamp marks the end of this call.
+        ' In-line printing is paused during the query, and the start time is stamped again and the
+        ' usual timeout restored before returning, so the in-line idle time counts from the end.
         timeOfLastInLine = System.Environment.TickCount
         inLineTransactionTimeout = pauseInLineTransactionTimeout
         Dim result As String = DirectIO(0, 2, "1000:^D341)").Object.ToString
@@ -323,7 +323,7 @@ Partial Public Class IxtaRelSO
         Dim returnValue As New DirectIOData(0, bitmapNames)
 
         timeOfLastInLine = System.Environment.TickCount
-        inLineTransactionTimeout = pauseInLineTransactionTimeout
+        inLineTransactionTimeout = usualInLineTransactionTimeout
         Return returnValue
     End Function
 
