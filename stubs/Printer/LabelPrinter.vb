@@ -170,9 +170,9 @@ Public Class LabelPrinter
             End SyncLock
             Reply(files.ToString())
         ElseIf command.StartsWith("^D324)") Then
-            Reply("Model number 438" & vbCrLf &
-                  "Serial number " & SerialNumber & vbCrLf &
-                  "Revision 2.10" & vbCrLf &
+            Reply("Model number 438" & vbLf &
+                  "Serial number " & SerialNumber & vbLf &
+                  "Revision 2.10" & vbLf &
                   "Power on time " & CInt((DateTime.Now - startTime).TotalMinutes))
         ElseIf command = "^E" OrElse command.StartsWith("^D960)2") Then
             Reply(If(Faults = "", "READY", Faults))
@@ -190,7 +190,7 @@ Public Class LabelPrinter
     End Sub
 
     Private Sub Reply(text As String)
-        Dim bytes As Byte() = Encoding.ASCII.GetBytes(text & vbCrLf)
+        Dim bytes As Byte() = Encoding.ASCII.GetBytes(text & vbLf)
         port.Write(bytes, 0, bytes.Length)
         port.Flush()
     End Sub
