@@ -48,6 +48,9 @@ Public Class LabelPrinter
     ''' Makes the port and starts answering on it.
     ''' </summary>
     Public Sub Start()
+        ' Links left behind by a printer that was killed would be taken for the new ones.
+        File.Delete(PortName)
+        File.Delete(PortName & ".printer")
         socat = Process.Start(New ProcessStartInfo("socat", String.Format("pty,raw,echo=0,link={0} pty,raw,echo=0,link={0}.printer", PortName)) With {.UseShellExecute = False})
         Dim deadline As DateTime = DateTime.Now.AddSeconds(10)
         While Not (File.Exists(PortName) AndAlso File.Exists(PortName & ".printer"))
