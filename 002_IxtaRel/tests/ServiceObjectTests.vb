@@ -1,4 +1,4 @@
-Imports System.Drawing
+﻿Imports System.Drawing
 Imports System.IO
 Imports System.Reflection
 Imports System.Threading
@@ -175,6 +175,11 @@ Public Class ServiceObjectTests
             rig.Device.PageModePrintArea = New Rectangle(0, 0, 400, 200)
             rig.Device.PageModeHorizontalPosition = 50
             rig.Device.PageModeVerticalPosition = 30
+            ' With no direction set, the receipt station prints left to right from the position.
+            rig.Device.PrintNormal(Receipt, "Plain")
+            Dim plain As String() = Element(Script(rig.Device), "Plain")
+            Assert.Equal(50 / rig.So.dpi, Single.Parse(plain(0)), 4)
+            Assert.Equal((rig.Device.PageModeArea.Y - 30) / rig.So.dpi, Single.Parse(plain(1)), 4)
             rig.Device.PageModePrintDirection = PageModePrintDirection.TopToBottom
             rig.Device.PrintNormal(Receipt, "Turned")
             ' Top to bottom: x is the width less the vertical position, 370 dots, and y is the

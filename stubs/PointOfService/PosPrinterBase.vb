@@ -376,6 +376,8 @@ Namespace Microsoft.PointOfService.BaseServiceObjects
             End Get
             Set(value As PrinterStation)
                 Properties.PageModeStation = value
+                ' UnifiedPOS keeps None for no valid station; a selected station prints left to right.
+                Properties.PageModePrintDirection = If(value = PrinterStation.None, PageModePrintDirection.None, PageModePrintDirection.LeftToRight)
             End Set
         End Property
 
