@@ -63,6 +63,7 @@ namespace ObvaNia
             }
             creatingNewDevice = false;
             ServiceObjectFieldsEditor editor = editorContainer.editor;
+            editor.clearTextBoxes();
             if (e.Node.Parent.Text == raltefenServiceObjectName)
             {
                 editor.enableAllEditingControls();

@@ -226,6 +226,9 @@ namespace ObvaNia
                             {
                                 setTextBoxFromProperty(child);
                             }
+                            // On Mono a dropdown given back the item it showed before it was
+                            // cleared raises no TextChanged, so the interlocks are applied here.
+                            setControlSettingsBasedOnConfiguration(false, false);
                             break;
                         }
                     }

@@ -129,6 +129,19 @@ namespace ObvaNia.Tests
         }
 
         [Fact]
+        public void SelectingADeviceAfterAnotherShowsOnlyItsOwnValues()
+        {
+            Select(0, 0);
+            Select(1, 0);
+            Assert.Equal("", Field<ComboBox>("detectionMethodDropDown").Text);
+            Select(0, 2);
+            Assert.Equal("", Field<TextBox>("logicalDeviceNameTextBox").Text);
+            Assert.Equal(0, Field<NumericUpDown>("labelWidthUpDown").Value);
+            Select(0, 0);
+            Assert.False(Field<NumericUpDown>("prefeedSpeedUpDown").Enabled);
+        }
+
+        [Fact]
         public void SavingWritesTheEditsAndTheListShowsTheNewName()
         {
             Select(0, 0);
