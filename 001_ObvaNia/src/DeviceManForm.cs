@@ -94,6 +94,14 @@ namespace ObvaNia
             {
                 saved = editorContainer.editor.createNewDeviceInXMLDocument(xmlDoc);
             }
+            else if (selected != null && selected.Parent != null && selected.Parent.Text != raltefenServiceObjectName)
+            {
+                // The editor writes only ObtaDexPrinter devices; of another one only name and port can be edited.
+                XmlElement device = (XmlElement)xmlDoc.GetElementsByTagName("ServiceObject")[selected.Parent.Index].ChildNodes[selected.Index];
+                device["LogicalName"].SetAttribute("Name", editorContainer.editor.logicalDeviceNameTextBox.Text);
+                device.SetAttribute("HardwarePath", editorContainer.editor.comPortTextBox.Text);
+                saved = true;
+            }
             else
             {
                 saved = selected != null && selected.Parent != null && editorContainer.editor.saveChangesToXmlDoc(xmlDoc, selected.Text);

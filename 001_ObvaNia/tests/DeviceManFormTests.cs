@@ -179,6 +179,17 @@ namespace ObvaNia.Tests
         }
 
         [Fact]
+        public void SavingAnotherServiceObjectsDeviceWritesItsNameAndPort()
+        {
+            Select(1, 0);
+            Field<TextBox>("logicalDeviceNameTextBox").Text = "Reader";
+            Field<TextBox>("comPortTextBox").Text = "COM8";
+            Assert.Equal("", AnswerDialogs(() => form.editorContainer.saveButton.PerformClick()));
+            Assert.Equal("COM8", (string)Device("Reader").Attribute("HardwarePath"));
+            Assert.Equal("Reader", form.deviceTree.SelectedNode.Text);
+        }
+
+        [Fact]
         public void ANewDeviceIsAddedUnlessItsNameOrPortExists()
         {
             form.newDeviceButton.PerformClick();
