@@ -62,100 +62,103 @@ Partial Public Class IxtaRelSO
             End Try
 
             Dim isFile As Boolean = False
-            Try
-
-                If outputObject.GetType Is GetType(String) Then
-                    ' String commands get CRLF appended, while byte arrays are sent unchanged.
-                    Dim drawString As String = outputObject.ToString & vbCrLf
-                    writer.WriteCommunication(getTimeNowString() & ": DirectIO command " & command.ToString & ": " & drawString & Environment.NewLine)
-                    sPort.Write(drawString)
-
-                ElseIf outputObject.GetType Is GetType(Byte()) Then
-                    Dim drawString As Byte() = outputObject
-                    writer.WriteCommunication(getTimeNowString() & ": DirectIO command " & command.ToString & ": file of length " & drawString.Length.ToString & " bytes:")
-                    writer.WriteCommunication(drawString)
-                    writer.WriteCommunication(Environment.NewLine)
-                    sPort.Write(drawString, 0, drawString.Length)
-                    isFile = True
-                End If
-            Catch e As Exception
-
-            End Try
             'Output any read data.
             Dim readData As String = ""
+            Try
+                Try
 
-            If data = 0 Then
-                Dim keepGoing As Boolean = True
-                Dim temp As String = ""
+                    If outputObject.GetType Is GetType(String) Then
+                        ' String commands get CRLF appended, while byte arrays are sent unchanged.
+                        Dim drawString As String = outputObject.ToString & vbCrLf
+                        writer.WriteCommunication(getTimeNowString() & ": DirectIO command " & command.ToString & ": " & drawString & Environment.NewLine)
+                        sPort.Write(drawString)
 
-                ' With data = 0 the port is polled once a second until a poll returns nothing,
-                ' so every call takes at least one second.
-                While keepGoing
-                    Thread.Sleep(1000)
-                    temp = sPort.ReadExisting
-                    If temp.Length > 0 Then
-                        writer.WriteCommunication(getTimeNowString() & ": DirectIO command " & command.ToString & " response chunk: " & temp & Environment.NewLine)
+                    ElseIf outputObject.GetType Is GetType(Byte()) Then
+                        Dim drawString As Byte() = outputObject
+                        writer.WriteCommunication(getTimeNowString() & ": DirectIO command " & command.ToString & ": file of length " & drawString.Length.ToString & " bytes:")
+                        writer.WriteCommunication(drawString)
+                        writer.WriteCommunication(Environment.NewLine)
+                        sPort.Write(drawString, 0, drawString.Length)
+                        isFile = True
                     End If
-                    readData &= temp
-                    If temp.Length < 1 Then
+                Catch e As Exception
+                    Throw
+                End Try
 
-                        keepGoing = False
-                    End If
-                End While
+                If data = 0 Then
+                    Dim keepGoing As Boolean = True
+                    Dim temp As String = ""
 
-                ' Any reply at all marks the printer online; silence marks it off or offline.
-                If readData.Length > 0 Then
-                    powerStateVal = PowerState.Online
-                Else
-                    powerStateVal = PowerState.OffOffline
-                End If
-
-            ElseIf data = 2 AndAlso outputLength > -1 Then
-
-                Dim requestingWaiting As Boolean = True
-                Dim newLineCount As Integer = 0
-                Dim effectiveTimeout As Integer = 1000
-
-                Dim timeoutTime As Long = Environment.TickCount
-                Dim temp As String = ""
-                ' The loop ends when the expected line feeds have arrived or when 1000 ms pass
-                ' with no new text; each non-empty chunk restarts the timer, so a long reply
-                ' that keeps arriving is not cut off.
-                While True
-
-                    If (Environment.TickCount - timeoutTime) >= effectiveTimeout Then
-                        Exit While
-                    End If
-                    temp = sPort.ReadExisting
-                    If temp.Length > 0 Then
-                        writer.WriteCommunication(getTimeNowString() & ": DirectIO command " & command.ToString & " response chunk: " & temp & Environment.NewLine)
-                    End If
-
-
-                    For i As Integer = 0 To temp.Length - 1
-                        If temp(i) = ChrW(10) Then
-                            newLineCount += 1
+                    ' With data = 0 the port is polled once a second until a poll returns nothing,
+                    ' so every call takes at least one second.
+                    While keepGoing
+                        Thread.Sleep(1000)
+                        temp = sPort.ReadExisting
+                        If temp.Length > 0 Then
+                            writer.WriteCommunication(getTimeNowString() & ": DirectIO command " & command.ToString & " response chunk: " & temp & Environment.NewLine)
                         End If
-                    Next
-                    readData &= temp
-                    If newLineCount >= outputLength Then
-                        Exit While
-                    End If
-                    If temp.Length > 0 Then
-                        timeoutTime = Environment.TickCount
-                    End If
-                End While
-                ' A count of 0 asks for no reply, so the power state is left as it was.
-                If readData.Length > 0 AndAlso outputLength > 0 Then
-                    powerStateVal = PowerState.Online
-                ElseIf outputLength > 0 Then
-                    powerStateVal = PowerState.OffOffline
-                End If
+                        readData &= temp
+                        If temp.Length < 1 Then
 
-            End If
-            ' The lock is released before the file refresh and the parse, because the refresh
-            ' below calls DirectIO again.
-            dioMutex.ReleaseMutex()
+                            keepGoing = False
+                        End If
+                    End While
+
+                    ' Any reply at all marks the printer online; silence marks it off or offline.
+                    If readData.Length > 0 Then
+                        powerStateVal = PowerState.Online
+                    Else
+                        powerStateVal = PowerState.OffOffline
+                    End If
+
+                ElseIf data = 2 AndAlso outputLength > -1 Then
+
+                    Dim requestingWaiting As Boolean = True
+                    Dim newLineCount As Integer = 0
+                    Dim effectiveTimeout As Integer = 1000
+
+                    Dim timeoutTime As Long = Environment.TickCount
+                    Dim temp As String = ""
+                    ' The loop ends when the expected line feeds have arrived or when 1000 ms pass
+                    ' with no new text; each non-empty chunk restarts the timer, so a long reply
+                    ' that keeps arriving is not cut off.
+                    While True
+
+                        If (Environment.TickCount - timeoutTime) >= effectiveTimeout Then
+                            Exit While
+                        End If
+                        temp = sPort.ReadExisting
+                        If temp.Length > 0 Then
+                            writer.WriteCommunication(getTimeNowString() & ": DirectIO command " & command.ToString & " response chunk: " & temp & Environment.NewLine)
+                        End If
+
+
+                        For i As Integer = 0 To temp.Length - 1
+                            If temp(i) = ChrW(10) Then
+                                newLineCount += 1
+                            End If
+                        Next
+                        readData &= temp
+                        If newLineCount >= outputLength Then
+                            Exit While
+                        End If
+                        If temp.Length > 0 Then
+                            timeoutTime = Environment.TickCount
+                        End If
+                    End While
+                    ' A count of 0 asks for no reply, so the power state is left as it was.
+                    If readData.Length > 0 AndAlso outputLength > 0 Then
+                        powerStateVal = PowerState.Online
+                    ElseIf outputLength > 0 Then
+                        powerStateVal = PowerState.OffOffline
+                    End If
+
+                End If
+            Finally
+                ' The lock is released before the file refresh and the parse, because the refresh
+                ' below calls DirectIO again.
+                dioMutex.ReleaseMutex()
+            End Try
 
             ' After raw bytes are sent, the stored file lists are refreshed through command 1.
             If isFile Then

@@ -595,7 +595,14 @@ Partial Public Class IxtaRelSO
         While inLineAndTransaction
             'get tick count and say 
             If Environment.TickCount - timeOfLastInLine > inLineTransactionTimeout Then
-                TransactionPrint(PrinterStation.Receipt, PrinterTransactionControl.Normal)
+                ' No caller waits on this thread, so a failed print goes out as DirectIO event 1,
+                ' as the event thread's failures do.
+                Try
+                    TransactionPrint(PrinterStation.Receipt, PrinterTransactionControl.Normal)
+                Catch e As Exception
+                    Writer.WriteOther(getTimeNowString() & ": Exception in InLineAndTransactionTimer: " & e.ToString & System.Environment.NewLine)
+                    MyBase.QueueEvent(New DirectIOEventArgs(1, 0, e.ToString))
+                End Try
             Else
                 Thread.Sleep(5)
             End If

@@ -74,8 +74,10 @@ Public Class ServiceObjectTests
     <Fact>
     Public Sub ClaimIsRefusedWithThePrintersFaultsAndGrantedWhenReady()
         Using rig As New PrinterRig()
+            ' Before Open the port is closed: Claim fails, and the port's lock is free for other threads.
+            Assert.ThrowsAny(Of InvalidOperationException)(Sub() rig.Device.Claim(1000))
             rig.Printer.Faults = "STOCK OUT"
-            rig.Device.Open()
+            Assert.True(Task.Run(Sub() rig.Device.Open()).Wait(30000))
             Dim refusal As PosControlException = Assert.Throws(Of PosControlException)(Sub() rig.Device.Claim(1000))
             Assert.Equal(242, CInt(refusal.ErrorCode))
             Assert.Equal("STOCK OUT", refusal.Message)
