@@ -71,15 +71,17 @@ Public Class LogWriter
         End If
 
         writerMutex.WaitOne()
+        Try
+            ' The file is opened and closed on every call, so it is never held open between writes.
+            writer = File.AppendText(Me.logFilePath)
+            writer.Write(value)
+        Finally
+            If writer IsNot Nothing Then writer.Close()
 
-        ' The file is opened and closed on every call, so it is never held open between writes.
-        writer = File.AppendText(Me.logFilePath)
-        writer.Write(value)
-        writer.Close()
+            Me.writer = Nothing
 
-        Me.writer = Nothing
-
-        writerMutex.ReleaseMutex()
+            writerMutex.ReleaseMutex()
+        End Try
     End Sub
 
     Public Sub WriteCommunication(ByVal bytes As Byte())
@@ -88,15 +90,17 @@ Public Class LogWriter
         End If
 
         writerMutex.WaitOne()
+        Try
+            writer = File.AppendText(Me.logFilePath)
+            ' The bytes are written to the base stream as they are, without text encoding.
+            writer.BaseStream.Write(bytes, 0, bytes.Length)
+        Finally
+            If writer IsNot Nothing Then writer.Close()
 
-        writer = File.AppendText(Me.logFilePath)
-        ' The bytes are written to the base stream as they are, without text encoding.
-        writer.BaseStream.Write(bytes, 0, bytes.Length)
-        writer.Close()
+            Me.writer = Nothing
 
-        Me.writer = Nothing
-
-        writerMutex.ReleaseMutex()
+            writerMutex.ReleaseMutex()
+        End Try
     End Sub
 
 
@@ -106,14 +110,16 @@ Public Class LogWriter
         End If
 
         writerMutex.WaitOne()
+        Try
+            writer = File.AppendText(Me.logFilePath)
+            writer.Write(value)
+        Finally
+            If writer IsNot Nothing Then writer.Close()
 
-        writer = File.AppendText(Me.logFilePath)
-        writer.Write(value)
-        writer.Close()
+            Me.writer = Nothing
 
-        Me.writer = Nothing
-
-        writerMutex.ReleaseMutex()
+            writerMutex.ReleaseMutex()
+        End Try
     End Sub
 
     Public Sub WriteOther(ByVal bytes As Byte())
@@ -122,14 +128,16 @@ Public Class LogWriter
         End If
 
         writerMutex.WaitOne()
+        Try
+            writer = File.AppendText(Me.logFilePath)
+            writer.BaseStream.Write(bytes, 0, bytes.Length)
+        Finally
+            If writer IsNot Nothing Then writer.Close()
 
-        writer = File.AppendText(Me.logFilePath)
-        writer.BaseStream.Write(bytes, 0, bytes.Length)
-        writer.Close()
+            Me.writer = Nothing
 
-        Me.writer = Nothing
-
-        writerMutex.ReleaseMutex()
+            writerMutex.ReleaseMutex()
+        End Try
     End Sub
 
     ''' <summary>

@@ -224,6 +224,18 @@ Public Class RuleTests
         Directory.Delete(folder, True)
         File.Delete(log)
         File.Delete(settings)
+
+        ' A log that cannot be written fails the call and leaves the lock free for other threads.
+        Dim broken As New LogWriter(Path.GetFullPath("missing/logs"), True, True)
+        Dim working As New LogWriter(folder, True, True)
+        Directory.CreateDirectory(folder)
+        For Each write As Action In {Sub() broken.WriteCommunication("x"), Sub() broken.WriteCommunication(New Byte() {1}), Sub() broken.WriteOther("x"), Sub() broken.WriteOther(New Byte() {1})}
+            Assert.ThrowsAny(Of IOException)(write)
+            Assert.True(Task.Run(Sub() working.WriteOther("y")).Wait(5000))
+        Next
+        Directory.Delete(folder, True)
+        File.Delete(log)
+        File.Delete(settings)
     End Sub
 #End Region
 End Class
