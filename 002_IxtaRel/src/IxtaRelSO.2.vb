@@ -339,7 +339,7 @@ Partial Public Class IxtaRelSO
         Dim result As DirectIOData
 
         ' The reply is expected as "dots,dpi"; the query is sent up to three times, and Open
-        ' throws if no reply parses.
+        ' closes again and throws if no reply parses.
         Dim dpiCommand As String = "1:^D647)" & Environment.NewLine
 
         result = DirectIO(0, 2, dpiCommand)
@@ -356,7 +356,10 @@ Partial Public Class IxtaRelSO
             If i >= 3 Then
                 writer.WriteOther(getTimeNowString() & ": Open DPI Couldn't be Retrieved" & Environment.NewLine)
                 QueueEvent(New DirectIOEventArgs(7, 0, "Printer DPI could not be retrieved, check printer communication"))
-
+                ' The port and the open state are given back, so Open can be tried again.
+                sPort.Close()
+                currentlyOpen = False
+                MyBase.Close()
                 Throw New PosControlException("Printer DPI could not be retrieved, check printer communication", ErrorCode.Failure)
             End If
 
@@ -403,27 +406,28 @@ Partial Public Class IxtaRelSO
         ' Holding the transaction mutex keeps Close from running alongside a transaction
         ' print.
         transactionMutex.WaitOne()
+        Try
+            ' An open in-line transaction is printed before the port is closed, so its gathered
+            ' text is not lost.
+            If inLineAndTransaction Then
+                TransactionPrint(PrinterStation.Receipt, PrinterTransactionControl.Normal)
+            End If
 
-        ' An open in-line transaction is printed before the port is closed, so its gathered
-        ' text is not lost.
-        If inLineAndTransaction Then
-            TransactionPrint(PrinterStation.Receipt, PrinterTransactionControl.Normal)
-        End If
+            statisticsUpdated = False
 
-        statisticsUpdated = False
+            ' Clearing this flag lets the event thread loop finish.
+            keepCatchingDirectIO = False
 
-        ' Clearing this flag lets the event thread loop finish.
-        keepCatchingDirectIO = False
+            clearTemporaryImages()
+            writer.WriteCommunication(getTimeNowString() & ": Close: sPort.Close" & Environment.NewLine)
+            sPort.Close()
+            powerStateVal = PowerState.OffOffline
+            currentlyOpen = False
 
-        clearTemporaryImages()
-        writer.WriteCommunication(getTimeNowString() & ": Close: sPort.Close" & Environment.NewLine)
-        sPort.Close()
-        powerStateVal = PowerState.OffOffline
-        currentlyOpen = False
-
-        MyBase.Close()
-
-        transactionMutex.ReleaseMutex()
+            MyBase.Close()
+        Finally
+            transactionMutex.ReleaseMutex()
+        End Try
 
 
     End Sub

@@ -46,6 +46,14 @@ Public Class ServiceObjectTests
     <Fact>
     Public Sub OpenReadsThePrinterAndSetsTheLabelFromTheConfiguration()
         Using rig As New PrinterRig()
+            ' On a port where nothing answers, Open fails and closes again, so it can be tried again.
+            rig.Printer.Stop()
+            Dim silent As Process = Process.Start(New ProcessStartInfo("socat", String.Format("pty,raw,echo=0,link={0} pty,raw,echo=0,link={0}.silent", rig.Printer.PortName)) With {.UseShellExecute = False})
+            PrinterRig.Until(Function() File.Exists(rig.Printer.PortName))
+            Assert.Equal(ErrorCode.Failure, Assert.Throws(Of PosControlException)(Sub() rig.Device.Open()).ErrorCode)
+            silent.Kill()
+            silent.WaitForExit()
+            rig.Printer.Start()
             rig.Device.Open()
             Assert.Equal({"^D324)", "^D341)", "^D647)"}, rig.Printer.Received)
             Assert.Equal({"4.000", "1.500", "0.155", "0.813", "6.0", "1", "0.000", "0.000"}, D200(Script(rig.Device)))
