@@ -456,6 +456,7 @@ Partial Public Class IxtaRelSO
             MyBase.PrintTwoNormal(stations, data1, data2)
 
         Catch e As Exception
+            Throw
 
         Finally
             If Not AsyncMode Then
@@ -734,6 +735,7 @@ Partial Public Class IxtaRelSO
             End If
 
         Catch e As Exception
+            Throw
         Finally
             If Not AsyncMode Then
                 asyncModeMutex.ReleaseMutex()

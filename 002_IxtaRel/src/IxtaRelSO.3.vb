@@ -186,6 +186,7 @@ Partial Public Class IxtaRelSO
             End If
             timeOfLastInLine = System.Environment.TickCount
         Catch exc As Exception
+            Throw
         Finally
             'Release Mutex or Increment OutputID
             If Not AsyncMode Then
@@ -320,6 +321,7 @@ Partial Public Class IxtaRelSO
                 PageModePrint(PageModePrintControl.Normal)
             End If
         Catch exc As Exception
+            Throw
         Finally
             'Release Mutex or Increment OutputID
             If Not AsyncMode Then

@@ -28,7 +28,7 @@ Partial Public Class IxtaRelSO
         Try
             ' In synchronous mode the mutex is held for the whole call. In asynchronous mode an
             ' output ID is taken instead. The Finally block always undoes whichever was taken,
-            ' even when an exception is swallowed by the empty Catch. Script entries added before
+            ' even when an exception is passed on to the caller. Script entries added before
             ' such an exception stay in place.
             If Not AsyncMode Then asyncModeMutex.WaitOne() Else outputID = incrementAndGetOutputIDSemaphored()
             timeOfLastInLine = Environment.TickCount
@@ -362,6 +362,7 @@ Partial Public Class IxtaRelSO
             ' this output finished.
             timeOfLastInLine = Environment.TickCount  '38.011'
         Catch e As Exception
+            Throw
         Finally
             If Not AsyncMode Then
                 asyncModeMutex.ReleaseMutex()
@@ -543,6 +544,7 @@ Partial Public Class IxtaRelSO
             If inLineAndTransaction Then TransactionPagePosition = TransactionPageSize.Height    '38.011'
             timeOfLastInLine = Environment.TickCount
         Catch e As Exception
+            Throw
         Finally
             If Not AsyncMode Then
                 asyncModeMutex.ReleaseMutex()

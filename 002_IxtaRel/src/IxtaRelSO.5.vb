@@ -31,6 +31,7 @@ Partial Public Class IxtaRelSO
             End If
             MyBase.MarkFeed(type)
         Catch ex As Exception
+            Throw
         Finally
             If AsyncMode = False Then
                 Me.asyncModeMutex.ReleaseMutex()
@@ -129,6 +130,7 @@ Partial Public Class IxtaRelSO
 
 
         Catch ex As Exception
+            Throw
 
         Finally
             If AsyncMode = False Then
@@ -436,7 +438,8 @@ Partial Public Class IxtaRelSO
                 Dim altFindChars() As Char = {"e"c, "s"c, "c"c}
                 Dim j As Integer = 0
                 ' A sequence starts at the ESC character. The search also advances over the
-                ' letters E, S and C in either case, matched in that order.
+                ' letters E, S and C in either case, matched in that order. Only an ESC is
+                ' stepped over, so the "|" after spelled-out letters is read next.
                 While index < data.Length AndAlso (data(index) <> ChrW(27)) AndAlso j < findChars.Length
                     While (index < data.Length) AndAlso (data(index) <> ChrW(27)) AndAlso (data(index) <> findChars(j)) AndAlso (data(index) <> altFindChars(j))
                         index = index + 1
@@ -448,7 +451,7 @@ Partial Public Class IxtaRelSO
 
                 End While
                 status = 1
-                index = index + 1
+                If index < data.Length AndAlso data(index) = ChrW(27) Then index = index + 1
 
 
             ElseIf status = 1 Then

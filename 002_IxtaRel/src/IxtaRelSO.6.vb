@@ -184,7 +184,7 @@ Partial Public Class IxtaRelSO
             ElseIf (data.terminator.EndsWith("P")) Then
                 'Cut Paper
                 Dim percentage As Integer = 100
-                If (Int32.TryParse(data.decimalData, percentage) OrElse data.decimalData = "") Then
+                If (data.decimalData = "" OrElse Int32.TryParse(data.decimalData, percentage)) Then
                     CutPaper(percentage)
                 End If
             ElseIf (data.terminator = "B") Then
@@ -628,10 +628,9 @@ Partial Public Class IxtaRelSO
                 ' already exist, and a repeated call adds duplicates.
                 bitmapNames.Add(rawGraphicFiles(ii))
             Next
-            ' Empty entries are dropped separately from the names. Names and comments stay
-            ' index-aligned only while no comment is empty.
-            Dim rawComments() As String = tempArray(2).Split(",".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
-            For ii = 0 To rawComments.Length - 1
+            ' Empty comments are kept, so each name takes the comment at its own index.
+            Dim rawComments() As String = tempArray(2).Split(",".ToCharArray())
+            For ii = 0 To rawGraphicFiles.Length - 1
                 bitmapComments.Add(rawComments(ii))
             Next
 

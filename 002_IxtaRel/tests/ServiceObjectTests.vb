@@ -222,6 +222,11 @@ Public Class ServiceObjectTests
             rig.Device.TransactionPrint(Receipt, PrinterTransactionControl.Transaction)
             Dim refusal As PosControlException = Assert.Throws(Of PosControlException)(Sub() rig.Device.PageModePrint(PageModePrintControl.PageMode))
             Assert.Equal(ErrorCode.Illegal, refusal.ErrorCode)
+            ' And a transaction inside page mode.
+            rig.Device.TransactionPrint(Receipt, PrinterTransactionControl.Normal)
+            rig.Device.PageModePrint(PageModePrintControl.PageMode)
+            refusal = Assert.Throws(Of PosControlException)(Sub() rig.Device.TransactionPrint(Receipt, PrinterTransactionControl.Transaction))
+            Assert.Equal(ErrorCode.Illegal, refusal.ErrorCode)
         End Using
     End Sub
 #End Region
@@ -233,6 +238,7 @@ Public Class ServiceObjectTests
             Transaction(rig, Sub(d)
                                  d.PrintNormal(Receipt, Esc & "cA" & "Centre")
                                  d.PrintNormal(Receipt, Esc & "rA" & "Right")
+                                 d.PrintNormal(Receipt, Esc & "rA" & "Right again" & "esc|cA" & "Spelled")
                                  d.PrintNormal(Receipt, Esc & "bC" & "Bold")
                                  d.PrintNormal(Receipt, Esc & "4C" & "Double")
                                  d.PrintNormal(Receipt, Esc & "3hC" & "Wide")
@@ -246,6 +252,7 @@ Public Class ServiceObjectTests
             Dim style = Function(text As String) String.Join(",", Element(printed, text).Skip(2))
             Assert.Equal("@normal_12,1,1,0,1,0,12", style("Centre"))
             Assert.Equal("@normal_12,1,1,0,1,0,13", style("Right"))
+            Assert.Equal("@normal_12,1,1,0,1,0,12", style("Spelled"))
             Assert.Equal("@bold_12,1,1,0,1,0,11", style("Bold"))
             Assert.Equal("@normal_12,2,2,0,1,0,11", style("Double"))
             Assert.Equal("@normal_12,3,1,0,1,0,11", style("Wide"))
@@ -305,6 +312,13 @@ Public Class ServiceObjectTests
                              End Sub)
             Assert.Contains("^D740)0", rig.Script(2))
             Assert.Contains(")Partial", rig.Script(2))
+            ' ESC|P without a number cuts in full.
+            rig.Device.PrintNormal(Receipt, Esc & "P")
+            Assert.Contains("^D740)1", rig.Script(3))
+            ' A label that cannot be sent is the caller's error.
+            rig.Device.PrintNormal(Receipt, "Lost")
+            rig.Printer.Stop()
+            Assert.Throws(Of TimeoutException)(Sub() rig.Device.CutPaper(100))
         End Using
     End Sub
 
@@ -374,7 +388,9 @@ Public Class ServiceObjectTests
 #Region "9 Bitmaps, 10 Ruled lines, 11 RotatePrint, 13 Logos"
     <Fact>
     Public Sub BitmapsAreUploadedWithTheirSizeAndPrintedByNameOrNumber()
-        Using rig As PrinterRig = New PrinterRig().Enabled()
+        Using rig As New PrinterRig()
+            rig.Printer.Graphics("plain") = New KeyValuePair(Of String, Byte())("", New Byte() {0})
+            rig.Enabled()
             Dim file As String = Bmp("Logo.Main.bmp", 40, 20)
             rig.Device.SetBitmap(1, Receipt, file, 120, -2)
             Assert.Equal("WWA:40 120 c d 20", rig.Printer.Graphics("logoma").Key)
@@ -387,6 +403,23 @@ Public Class ServiceObjectTests
             Assert.Equal({"logoma", "3", "3"}, Element(printed, "logoma").Skip(2).Take(3))
             Assert.Equal({"temp0", "2", "2"}, Element(printed, "temp0").Skip(2).Take(3))
             PrinterRig.Until(Function() Not rig.Printer.Graphics.ContainsKey("temp0"))
+
+            Dim broken As String = Path.GetFullPath("broken.bmp")
+            IO.File.WriteAllText(broken, "not a picture")
+            Assert.ThrowsAny(Of ArgumentException)(Sub() rig.Device.PrintBitmap(Receipt, broken, 80, -1))
+
+            ' A second service object reads the stored files from the registry; the graphic with
+            ' no comment keeps its own, so it prints at scale 1.
+            rig.Device.Close()
+            Dim again As PosPrinterBase = PosHost.CreateInstance(rig.ConfigurationFile, "Label")
+            again.Open()
+            again.Claim(1000)
+            again.DeviceEnabled = True
+            again.TransactionPrint(Receipt, PrinterTransactionControl.Transaction)
+            again.PrintBitmap(Receipt, "plain", 120, -1)
+            again.TransactionPrint(Receipt, PrinterTransactionControl.Normal)
+            Assert.Equal({"plain", "1", "1"}, Element(rig.Script(2), "plain").Skip(2).Take(3))
+            again.Close()
         End Using
     End Sub
 
@@ -619,14 +652,16 @@ Public Class ServiceObjectTests
     End Sub
 
     <Fact>
-    Public Sub PrintTwoNormalMarkFeedAndValidateDataOnlyCompleteTheirOutput()
+    Public Sub PrintTwoNormalAndMarkFeedAreRefusedAndValidateDataActsOffTheReceipt()
         Using rig As PrinterRig = New PrinterRig().Enabled()
-            rig.Device.PrintTwoNormal(PrinterStation.Receipt Or PrinterStation.Journal, "One", "Two")
-            rig.Device.MarkFeed(PrinterMarkFeeds.ToCutter)
+            Dim refused = Function(action As Action) Assert.Throws(Of PosControlException)(action).ErrorCode
+            Assert.Equal(ErrorCode.Illegal, refused(Sub() rig.Device.PrintTwoNormal(PrinterStation.Receipt Or PrinterStation.Journal, "One", "Two")))
+            Assert.Equal(ErrorCode.Illegal, refused(Sub() rig.Device.MarkFeed(PrinterMarkFeeds.ToCutter)))
             rig.Device.ValidateData(Receipt, Esc & "E^D564)2")
             rig.Device.AsyncMode = True
-            rig.Device.PrintTwoNormal(PrinterStation.Receipt Or PrinterStation.Journal, "One", "Two")
-            rig.Device.MarkFeed(PrinterMarkFeeds.ToCutter)
+            ' In async mode the refused outputs are still completed.
+            refused(Sub() rig.Device.PrintTwoNormal(PrinterStation.Receipt Or PrinterStation.Journal, "One", "Two"))
+            refused(Sub() rig.Device.MarkFeed(PrinterMarkFeeds.ToCutter))
             PrinterRig.Until(Function() rig.EventsOf(Of OutputCompleteEventArgs)().Count = 2)
             Thread.Sleep(1000)
             Assert.Empty(rig.Printer.Printed)
