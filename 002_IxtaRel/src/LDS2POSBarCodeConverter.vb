@@ -32,16 +32,16 @@ Public Module LDS2POSBarCodeConverter
         Dim offset As Integer = 0
         For i As Integer = 0 To cListPositions.Count - 1
             If cListPositions(i).Contains("C") Then
-                If i + 1 < cListPositions.Count Then
-                    Dim index1 As Integer = Integer.Parse(cListPositions(i).Split(","c)(1))
-                    Dim index2 As Integer = Integer.Parse(cListPositions(i + 1).Split(","c)(1))
-                    Dim Number As Integer = index2 - index1
-                    If Number Mod 2 = 1 Then
-                        ' Indexes refer to the unmodified input, so offset adds the zeros already
-                        ' inserted.
-                        tempString = tempString.Substring(0, index1 + 2 + offset) & "0" & tempString.Substring(index1 + 2 + offset)
-                        offset += 1
-                    End If
+                Dim index1 As Integer = Integer.Parse(cListPositions(i).Split(","c)(1))
+                ' The last group runs to the end of the data.
+                Dim index2 As Integer = POSData.Length
+                If i + 1 < cListPositions.Count Then index2 = Integer.Parse(cListPositions(i + 1).Split(","c)(1))
+                Dim Number As Integer = index2 - index1
+                If Number Mod 2 = 1 Then
+                    ' Indexes refer to the unmodified input, so offset adds the zeros already
+                    ' inserted.
+                    tempString = tempString.Substring(0, index1 + 2 + offset) & "0" & tempString.Substring(index1 + 2 + offset)
+                    offset += 1
                 End If
             End If
         Next
@@ -94,7 +94,7 @@ Public Module LDS2POSBarCodeConverter
 
     Public Function POSToLDS2Code128(ByVal POSData As String) As String
         Dim POSDataModified As String = POSCode128AddLeadingZeros(POSData)
-        ' Only a leading switch sets mySubset; later switches never change it.
+        ' A leading switch sets mySubset, and each later switch changes it.
         Dim mySubset As Code128Subset = Code128Subset.B
         Dim finalResultString As String = ""
         Dim i As Integer = 0
@@ -134,10 +134,13 @@ Public Module LDS2POSBarCodeConverter
                 ' An unlisted letter after a brace drops both characters.
                 If POSDataModified(j) = "A"c Then
                     finalResultString += "#5"
+                    mySubset = Code128Subset.A
                 ElseIf POSDataModified(j) = "B"c Then
                     finalResultString += "#4"
+                    mySubset = Code128Subset.B
                 ElseIf POSDataModified(j) = "C"c Then
                     finalResultString += "#3"
+                    mySubset = Code128Subset.C
                 ElseIf POSDataModified(j) = "1"c Then
                     finalResultString += "#6"
                 ElseIf POSDataModified(j) = "2"c Then

@@ -64,6 +64,7 @@ Public Class RuleTests
         Assert.Equal("#712{3", LDS2POSBarCodeConverter.POSToLDS2Code128("{A12{{3"))
         ' An odd run of subset C digits gets a leading zero.
         Assert.Equal("#90123#4AB", LDS2POSBarCodeConverter.POSToLDS2Code128("{C123{BAB"))
+        Assert.Equal("#8AB#30123", LDS2POSBarCodeConverter.POSToLDS2Code128("{BAB{C123"))
         Assert.Equal("#8x#6y#2z#0", LDS2POSBarCodeConverter.POSToLDS2Code128("{Bx{1y{Sz{3"))
         Assert.Equal("AB##C#4", LDS2POSBarCodeConverter.POSToLDS2Code128("AB#C{4"))
         Assert.ThrowsAny(Of Exception)(Function() LDS2POSBarCodeConverter.POSToLDS2Code128(""))
