@@ -103,7 +103,7 @@ Public Class LDS2Script
             y < LDS2POSUnitConverter.ToLDS2Units(printer, printer.PageModeArea.Y)) Then
 
             ' Lines always use id 1 and never take an id from getSafeN.
-            Dim arrowText As String = "^F1)" & x.ToString & "," & y.ToString & ",@line," & width.ToString & "," & height.ToString & Environment.NewLine
+            Dim arrowText As String = "^F1)" & x.ToString(CultureInfo.InvariantCulture) & "," & y.ToString(CultureInfo.InvariantCulture) & ",@line," & width.ToString(CultureInfo.InvariantCulture) & "," & height.ToString(CultureInfo.InvariantCulture) & Environment.NewLine
             FNList.Add(arrowText)
         End If
 
@@ -123,7 +123,7 @@ Public Class LDS2Script
         ' Example of the output given for TEXT command>>  FN3 = ^F2)193.5,200,@Univers Condensed,3, 4,1,1,0 
 
 
-        fn = "^F" & id.ToString & ")" & x.ToString & "," & y.ToString & "," & font.ToLower & "," & scaleX.ToString & "," & scaleY.ToString & "," & AI & ",1," & rotation.ToString & "," & justification & Environment.NewLine
+        fn = "^F" & id.ToString & ")" & x.ToString(CultureInfo.InvariantCulture) & "," & y.ToString(CultureInfo.InvariantCulture) & "," & font.ToLower & "," & scaleX.ToString & "," & scaleY.ToString & "," & AI & ",1," & rotation.ToString & "," & justification & Environment.NewLine
         text = "^T" & id.ToString & ")" & data & Environment.NewLine
 
         ' Both lines are stored as one FNList entry, so removing or moving the element handles
@@ -141,7 +141,7 @@ Public Class LDS2Script
         Dim fn As String
 
         ' The name is lower-cased in the F line but kept as given in the T line.
-        fn = "^F" & id.ToString & ")" & x.ToString & "," & y.ToString & "," & name.ToLower & "," & scaleX.ToString & "," & scaleY.ToString & ",0,1," & rotation.ToString & "," & alignment & Environment.NewLine
+        fn = "^F" & id.ToString & ")" & x.ToString(CultureInfo.InvariantCulture) & "," & y.ToString(CultureInfo.InvariantCulture) & "," & name.ToLower & "," & scaleX.ToString & "," & scaleY.ToString & ",0,1," & rotation.ToString & "," & alignment & Environment.NewLine
         bitmap = "^T" & id.ToString & ")" & name & Environment.NewLine
 
         FNList.Add(fn & bitmap)
@@ -157,7 +157,7 @@ Public Class LDS2Script
         Dim barcode As String
         Dim fn As String
 
-        fn = "^F" & id.ToString & ")" & x.ToString & "," & y.ToString & "," & symbology & "," & SW & "," & SH & "," & AI & "," & DN & "," & rotation.ToString & "," & alignment & Environment.NewLine
+        fn = "^F" & id.ToString & ")" & x.ToString(CultureInfo.InvariantCulture) & "," & y.ToString(CultureInfo.InvariantCulture) & "," & symbology & "," & SW & "," & SH & "," & AI & "," & DN & "," & rotation.ToString & "," & alignment & Environment.NewLine
         barcode = "^T" & id.ToString & ")" & data & Environment.NewLine
 
         FNList.Add(fn & barcode)
@@ -192,8 +192,8 @@ Public Class LDS2Script
                 ' printer's page mode area in POS units.
                 Dim temp() As String = command.Replace("^D200)", "").Split(",")
 
-                Dim x As Integer = LDS2POSUnitConverter.ToPOSUnits(_printer, Single.Parse(temp(0)))
-                Dim y As Integer = LDS2POSUnitConverter.ToPOSUnits(_printer, Single.Parse(temp(1)))
+                Dim x As Integer = LDS2POSUnitConverter.ToPOSUnits(_printer, Single.Parse(temp(0), CultureInfo.InvariantCulture))
+                Dim y As Integer = LDS2POSUnitConverter.ToPOSUnits(_printer, Single.Parse(temp(1), CultureInfo.InvariantCulture))
 
                 _printer.setPageModeArea(x, y)
                 _printer.lastD200 = command
@@ -232,13 +232,13 @@ Public Class LDS2Script
                             ' needs only the comma between x and y.
                             temp = temp.Substring(yString.Length)
 
-                            Dim xF As Single = Convert.ToSingle(xString)
-                            Dim yF As Single = Convert.ToSingle(yString)
+                            Dim xF As Single = Convert.ToSingle(xString, CultureInfo.InvariantCulture)
+                            Dim yF As Single = Convert.ToSingle(yString, CultureInfo.InvariantCulture)
 
                             xF = LDS2POSUnitConverter.LDS2ToLDS2(xF, _printer.lds2Units)
                             yF = LDS2POSUnitConverter.LDS2ToLDS2(yF, _printer.lds2Units)
 
-                            FNList(x) = prefix & xF.ToString & "," & yF.ToString & temp
+                            FNList(x) = prefix & xF.ToString(CultureInfo.InvariantCulture) & "," & yF.ToString(CultureInfo.InvariantCulture) & temp
 
                         Catch ex As Exception
 
@@ -344,8 +344,8 @@ Public Class LDS2Script
                     temp = temp.Substring(temp.IndexOf(",") + 1)
                     Dim yString As String = temp.Substring(0, temp.IndexOf(","))
 
-                    Dim elementX As Single = Single.Parse(xString)
-                    Dim elementY As Single = Single.Parse(yString)
+                    Dim elementX As Single = Single.Parse(xString, CultureInfo.InvariantCulture)
+                    Dim elementY As Single = Single.Parse(yString, CultureInfo.InvariantCulture)
 
                     ' Only the element's origin point is tested, and the box edges count as
                     ' inside.
@@ -385,10 +385,10 @@ Public Class LDS2Script
                 Dim y As String = temp.Substring(0, temp.IndexOf(","))
                 temp = temp.Substring(y.Length)
 
-                Dim yF As Single = Convert.ToSingle(y)
+                Dim yF As Single = Convert.ToSingle(y, CultureInfo.InvariantCulture)
 
                 newOriginY = lds2Size - yF
-                DNList(i) = prefix + lds2Size.ToString + temp
+                DNList(i) = prefix + lds2Size.ToString(CultureInfo.InvariantCulture) + temp
                 Exit For
             End If
         Next
@@ -401,10 +401,10 @@ Public Class LDS2Script
                     Dim y As String = temp.Substring(0, temp.IndexOf(","))
                     temp = temp.Substring(y.Length)
 
-                    Dim yF As Single = Convert.ToSingle(y)
+                    Dim yF As Single = Convert.ToSingle(y, CultureInfo.InvariantCulture)
 
                     yF += newOriginY
-                    FNList(j) = prefix + yF.ToString() + temp
+                    FNList(j) = prefix + yF.ToString(CultureInfo.InvariantCulture) + temp
 
                 Catch ex As Exception
 

@@ -160,6 +160,16 @@ Public Class RuleTests
         script.removeFN("^F3)")
         Assert.DoesNotContain("Next", script.GetFullScript())
         Assert.Contains("Given", script.GetFullScript())
+
+        ' Measures are written with a decimal point whatever the culture.
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            script.AddText("Comma", 0.5F, 1.25F, "@normal_12", 1, 1, 0, "11", "0")
+            Assert.Contains(")0.5,1.25,@normal_12,", script.GetFullScript())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
