@@ -31,15 +31,15 @@ Partial Public Class IxtaRelSO
             Dim data() As Byte
             data = attemptToGetBitmapData(fileName)
             If data IsNot Nothing Then
-                Dim ms As New MemoryStream(data)
-                Dim bmp As New Bitmap(ms)
-                ' File data found here is uploaded by PrintMemoryBitmap under a temporary name,
-                ' and that method calls back into this one. In synchronous mode the same thread
-                ' takes the mutex again, and each call's Finally releases it once, so the count
-                ' stays balanced. The Return also passes through Finally. The station is always
-                ' sent as Receipt.
-                PrintMemoryBitmap(PrinterStation.Receipt, bmp, width, alignment)
-                Return
+                Using ms As New MemoryStream(data), bmp As New Bitmap(ms)
+                    ' File data found here is uploaded by PrintMemoryBitmap under a temporary name,
+                    ' and that method calls back into this one. In synchronous mode the same thread
+                    ' takes the mutex again, and each call's Finally releases it once, so the count
+                    ' stays balanced. The Return also passes through Finally. The station is always
+                    ' sent as Receipt.
+                    PrintMemoryBitmap(PrinterStation.Receipt, bmp, width, alignment)
+                    Return
+                End Using
             End If
 
             'Update InLineMode Variables
@@ -472,6 +472,7 @@ Partial Public Class IxtaRelSO
                 width = bmp.Width
             End If
             u = u + bmp.Width.ToString() + " " + width.ToString() + " " + a + " " + m + " " + bmp.Height().ToString()
+            bmp.Dispose()
 
 
 

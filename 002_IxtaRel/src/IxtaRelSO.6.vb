@@ -388,8 +388,9 @@ Partial Public Class IxtaRelSO
         End If
 
         Dim rect As New System.Drawing.Rectangle(0, 0, bitmap.Width, bitmap.Height)
-        Dim clone As System.Drawing.Bitmap = bitmap.Clone(rect, System.Drawing.Imaging.PixelFormat.Format1bppIndexed)
-        Return ImageToByte(DirectCast(clone, System.Drawing.Image))
+        Using clone As System.Drawing.Bitmap = bitmap.Clone(rect, System.Drawing.Imaging.PixelFormat.Format1bppIndexed)
+            Return ImageToByte(DirectCast(clone, System.Drawing.Image))
+        End Using
     End Function
 
     ''' <summary>
@@ -477,7 +478,7 @@ Partial Public Class IxtaRelSO
                     Properties.ErrorLevel = PrinterErrorLevel.Recoverable
                     Properties.ErrorString = "Error Detected in Printer Response, """ + response + """"
                     Properties.ErrorStation = PrinterStation.Receipt
-                    QueueEvent(New Microsoft.PointOfService.DeviceErrorEventArgs(ErrorCode.Failure, 0, ErrorLocus.Output, ErrorResponse.ContinueInput))
+                    QueueEvent(New Microsoft.PointOfService.DeviceErrorEventArgs(ErrorCode.Failure, 0, ErrorLocus.Output, ErrorResponse.Retry))
                 Else
                     Throw New PosControlException("Error Detected in Printer Response, """ + response + """")
                 End If

@@ -267,7 +267,7 @@ Partial Public Class IxtaRelSO
     Private Sub resetLineChars()
         ' Convert.ToInt32 rounds, so 28.8 becomes 29.
         Dim lineCharsLimit = Convert.ToInt32(getLineCharsLimit())
-        Properties.RecLineCharsList = New Integer(200) {} 'Can print a max of 200 line chars
+        Properties.RecLineCharsList = New Integer(199) {} 'Can print a max of 200 line chars
         For z = 0 To 199
             Properties.RecLineCharsList(z) = z + 1
         Next

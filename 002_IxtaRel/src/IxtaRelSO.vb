@@ -53,8 +53,8 @@ Partial Public Class IxtaRelSO
         Get
             If pageSizeY > 0 Then
                 ' The page length is divided by the size after "_" in currentFont. For 610 and
-                ' "@normal_12" that gives 50.83, returned as 51.
-                Return pageSizeY / Convert.ToSingle(Integer.Parse(currentFont.Substring(currentFont.IndexOf("_"C) + 1)))
+                ' "@normal_12" that gives 50.83, returned as 50.
+                Return Math.Floor(pageSizeY / Convert.ToSingle(Integer.Parse(currentFont.Substring(currentFont.IndexOf("_"C) + 1))))
             Else
                 Return MyBase.RecSidewaysMaxChars
             End If
@@ -191,8 +191,9 @@ Partial Public Class IxtaRelSO
             Return MyBase.RecLineChars
         End Get
         Set(value As Integer)
-            ' Values up to one above getLineCharsLimit() are accepted, so a limit of 48 admits 49.
-            If value <= getLineCharsLimit() + 1 Then
+            ' Values up to getLineCharsLimit(), rounded as resetLineChars rounds it, are accepted,
+            ' so a limit of 48 admits 48 and one of 41.6 admits 42.
+            If value <= Convert.ToInt32(getLineCharsLimit()) Then
                 MyBase.RecLineChars = value
             Else
                 Throw New Exception(value & " Too Large, Maximum: " & getLineCharsLimit())
