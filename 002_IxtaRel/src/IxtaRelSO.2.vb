@@ -65,25 +65,21 @@ Partial Public Class IxtaRelSO
             'Output any read data.
             Dim readData As String = ""
             Try
-                Try
 
-                    If outputObject.GetType Is GetType(String) Then
-                        ' String commands get CRLF appended, while byte arrays are sent unchanged.
-                        Dim drawString As String = outputObject.ToString & vbCrLf
-                        writer.WriteCommunication(getTimeNowString() & ": DirectIO command " & command.ToString & ": " & drawString & Environment.NewLine)
-                        sPort.Write(drawString)
+                If outputObject.GetType Is GetType(String) Then
+                    ' String commands get CRLF appended, while byte arrays are sent unchanged.
+                    Dim drawString As String = outputObject.ToString & vbCrLf
+                    writer.WriteCommunication(getTimeNowString() & ": DirectIO command " & command.ToString & ": " & drawString & Environment.NewLine)
+                    sPort.Write(drawString)
 
-                    ElseIf outputObject.GetType Is GetType(Byte()) Then
-                        Dim drawString As Byte() = outputObject
-                        writer.WriteCommunication(getTimeNowString() & ": DirectIO command " & command.ToString & ": file of length " & drawString.Length.ToString & " bytes:")
-                        writer.WriteCommunication(drawString)
-                        writer.WriteCommunication(Environment.NewLine)
-                        sPort.Write(drawString, 0, drawString.Length)
-                        isFile = True
-                    End If
-                Catch e As Exception
-                    Throw
-                End Try
+                ElseIf outputObject.GetType Is GetType(Byte()) Then
+                    Dim drawString As Byte() = outputObject
+                    writer.WriteCommunication(getTimeNowString() & ": DirectIO command " & command.ToString & ": file of length " & drawString.Length.ToString & " bytes:")
+                    writer.WriteCommunication(drawString)
+                    writer.WriteCommunication(Environment.NewLine)
+                    sPort.Write(drawString, 0, drawString.Length)
+                    isFile = True
+                End If
 
                 If data = 0 Then
                     Dim keepGoing As Boolean = True
