@@ -7,10 +7,6 @@ Imports System.Drawing
 Partial Public Class IxtaRelSO
     Inherits PosPrinterBase
 
-#Region "Private Variables"
-
-#End Region
-
 #Region "Device Overridden Methods"
 
 #Region "Output Methods"
@@ -24,7 +20,7 @@ Partial Public Class IxtaRelSO
     Public Overrides Sub PrintBarCode(ByVal station As PrinterStation, ByVal data As String, ByVal symbology As BarCodeSymbology, ByVal height As Integer, ByVal width As Integer, ByVal alignment As Integer, ByVal textPosition As BarCodeTextPosition)
         writer.WriteOther(getTimeNowString() & ": PrintBarCode: " & data.ToString() & "," & symbology.ToString() & "," & height.ToString() & "," & width.ToString() & "," & alignment.ToString() & "," & textPosition.ToString() & Environment.NewLine)
         Dim newData As String = "", outputID As Integer = -1, widthX As Integer, widthDots As Integer
-        Dim X, Y As Single, widthLDS2, heightLDS2 As Single '13.01++
+        Dim X, Y As Single, widthLDS2, heightLDS2 As Single
         Try
             ' In synchronous mode the mutex is held for the whole call. In asynchronous mode an
             ' output ID is taken instead. The Finally block always undoes whichever was taken,
@@ -34,7 +30,7 @@ Partial Public Class IxtaRelSO
             timeOfLastInLine = Environment.TickCount
             ' The in-line flag is snapshotted, and an in-line transaction is started only when
             ' none is open yet. Repeated calls in in-line mode therefore share one transaction.
-            inLineTemp = inLineMode : If inLineTemp AndAlso Not inLineAndTransaction Then startInLineTransaction()  '38.011'
+            inLineTemp = inLineMode : If inLineTemp AndAlso Not inLineAndTransaction Then startInLineTransaction()
             If (inPageMode) Or (inTransactionMode) Then
                 Dim thisBarCodesRotation As Integer = 0
                 heightLDS2 = LDS2POSUnitConverter.ToLDS2Units(Me, height) : widthLDS2 = LDS2POSUnitConverter.ToLDS2Units(Me, width) : X = 0 : Y = 0
@@ -105,7 +101,7 @@ Partial Public Class IxtaRelSO
                     ElseIf thisBarCodesRotation = 270 Then
                         Y += LDS2POSUnitConverter.ToLDS2Units(Me, height)
                         If alignment = -1 Then
-                            If textPosition = BarCodeTextPosition.Below Then X += LDS2POSUnitConverter.ToLDS2Units(Me, CInt(RecLineSpacing * 1.4)) '13.01++
+                            If textPosition = BarCodeTextPosition.Below Then X += LDS2POSUnitConverter.ToLDS2Units(Me, CInt(RecLineSpacing * 1.4))
                         ElseIf alignment = -2 Then
                             X -= LDS2POSUnitConverter.ToLDS2Units(Me, height) / 2
                             If textPosition = BarCodeTextPosition.Above Then
@@ -138,7 +134,7 @@ Partial Public Class IxtaRelSO
                 ' Only the low nine bits pick the branch. The full symbology value, including the
                 ' higher bits, goes to the converter helpers that read dimensions, encoding, scale
                 ' and codeword settings.
-                Dim symbologyMask As Integer = &H1FF '16.001++
+                Dim symbologyMask As Integer = &H1FF
                 If symbology = BarCodeSymbology.Codabar Then
                     ' The A–D start and stop characters are dropped only from the human-readable
                     ' text. The full data still goes to the barcode.
@@ -158,7 +154,7 @@ Partial Public Class IxtaRelSO
                     widthDots = LDS2POSUnitConverter.POSToDots(width, MapMode) / widthX
                     If widthDots < 1 Then widthDots = 1
                     heightLDS2 = LDS2POSUnitConverter.ToLDS2Units(Me, height)
-                    Const labelsOFF As String = "5:2"   '38.00++'
+                    Const labelsOFF As String = "5:2"
                     script.AddBarCode(data, X, Y, "@codabar", CStr(widthDots), CStr(heightLDS2), labelsOFF, "", thisBarCodesRotation, "")
                 ElseIf symbology = BarCodeSymbology.Code128 Then
                     newData = LDS2POSBarCodeConverter.Code128HumanReadable(data)
@@ -167,7 +163,7 @@ Partial Public Class IxtaRelSO
                     Dim moduleDots As Single = LDS2POSUnitConverter.POSToDots(width, MapMode) / LDS2POSBarCodeConverter.DotsOfCode128Data(data)
                     heightLDS2 = LDS2POSUnitConverter.ToLDS2Units(Me, height)
                     script.AddBarCode(text, X, Y, "@code128auto", CStr(moduleDots), CStr(heightLDS2), "", "", thisBarCodesRotation, "")
-                ElseIf symbology = BarCodeSymbology.Code128Parsed Then    '38.001r+'
+                ElseIf symbology = BarCodeSymbology.Code128Parsed Then
                     newData = LDS2POSBarCodeConverter.Code128HumanReadable(data)
                     ' A parsed Code 128 string is drawn only when it starts with {A, {B or {C.
                     ' Otherwise no barcode is added, but newData is still set, so its text can
@@ -177,7 +173,7 @@ Partial Public Class IxtaRelSO
                         Dim text As String = LDS2POSBarCodeConverter.POSToLDS2Code128(data)
                         Dim moduleDots As Single = LDS2POSUnitConverter.POSToDots(width, MapMode) / LDS2POSBarCodeConverter.DotsOfCode128Data(data)
                         heightLDS2 = LDS2POSUnitConverter.ToLDS2Units(Me, height)
-                        script.AddBarCode(text, X, Y, "@code128", CStr(moduleDots), CStr(heightLDS2), "", "", thisBarCodesRotation, "")     '38.00++'
+                        script.AddBarCode(text, X, Y, "@code128", CStr(moduleDots), CStr(heightLDS2), "", "", thisBarCodesRotation, "")
                     End If
                 ElseIf symbology = BarCodeSymbology.Code39 Then
                     newData = data.Replace("*", "")
@@ -187,7 +183,7 @@ Partial Public Class IxtaRelSO
                     Dim widthLDS2w As Integer = len * 13
                     widthDots = LDS2POSUnitConverter.POSToDots(width, MapMode) / widthLDS2w : If widthDots < 1 Then widthDots = 1
                     heightLDS2 = LDS2POSUnitConverter.ToLDS2Units(Me, height)
-                    Const labelsOFF As String = "2:1"   '38.001r+'
+                    Const labelsOFF As String = "2:1"
                     script.AddBarCode(data.Replace("*", ""), X, Y, "@code39", CStr(widthDots), CStr(heightLDS2), labelsOFF, "", thisBarCodesRotation, "")
                 ElseIf symbology = BarCodeSymbology.Itf Then
                     Dim Len As Integer = data.Length
@@ -197,7 +193,7 @@ Partial Public Class IxtaRelSO
                     Dim widthLDS2w As Integer = Len * 7 + 8
                     widthDots = LDS2POSUnitConverter.POSToDots(width, MapMode) / widthLDS2w : If widthDots < 1 Then widthDots = 1
                     heightLDS2 = LDS2POSUnitConverter.ToLDS2Units(Me, height)
-                    script.AddBarCode(data, X, Y, "@i25", CStr(widthDots), CStr(heightLDS2), "2:1", "", thisBarCodesRotation, "")    '38.00++'
+                    script.AddBarCode(data, X, Y, "@i25", CStr(widthDots), CStr(heightLDS2), "2:1", "", thisBarCodesRotation, "")
                 ElseIf (symbology And symbologyMask) = &HCB Then
                     newData = ""
                     Dim razmer As String = ""
@@ -266,21 +262,21 @@ Partial Public Class IxtaRelSO
                     Dim Len As Integer = (4 * 17) + (codeword * 17)
                     Dim heightLDS2w As Integer = 3
                     Dim ratio As Integer = LDS2POSUnitConverter.POSToDots(width, MapMode) / Len : If ratio < 1 Then ratio = 1
-                    If heightLDS2w < 3 * ratio Then heightLDS2w = 3 * ratio  '20.003++'
+                    If heightLDS2w < 3 * ratio Then heightLDS2w = 3 * ratio
                     schita = ratio.ToString & ":" & heightLDS2w.ToString
                     If thisBarCodesRotation = 0 OrElse thisBarCodesRotation = 180 Then
                         If textPosition = BarCodeTextPosition.Above OrElse textPosition = BarCodeTextPosition.Below Then
                             If inLineAndTransaction Then Y -= LDS2POSUnitConverter.ToLDS2Units(Me, RecLineSpacing)
                         End If
                     End If
-                    script.AddBarCode(data, X, Y, "@pdf417", schita, CStr(columns), CStr(rows), razmer2, thisBarCodesRotation, EEC)    '38.00++'
+                    script.AddBarCode(data, X, Y, "@pdf417", schita, CStr(columns), CStr(rows), razmer2, thisBarCodesRotation, EEC)
                 ElseIf LDS2POSBarCodeConverter.IsPostnet(symbology) Then
                     ' The width is 20 dots per character plus 40. Example: "12345" gives 140 dots.
                     ' Only the text offsets below use this width.
                     widthLDS2 = LDS2POSUnitConverter.ToLDS2UnitsFrom(Me, 20 * data.Length + 40, MapMode.Dots)
                     heightLDS2 = LDS2POSUnitConverter.LDS2ToLDS2(0.25F, lds2Units)
-                    script.AddBarCode(data, X, Y, "@postnet", "", "", "", "", thisBarCodesRotation, "")    '38.00++'
-                End If '13.01*'
+                    script.AddBarCode(data, X, Y, "@postnet", "", "", "", "", thisBarCodesRotation, "")
+                End If
 
                 ' The text starts from the barcode origin and is moved off it by one line spacing,
                 ' or by the barcode size plus the spacing, along the direction given by the
@@ -355,12 +351,12 @@ Partial Public Class IxtaRelSO
                 End If
                 ' The position moves to the end of the page so that the next in-line output
                 ' follows this one.
-                If inLineAndTransaction Then TransactionPagePosition = TransactionPageSize.Height  '38.011'
+                If inLineAndTransaction Then TransactionPagePosition = TransactionPageSize.Height
             ElseIf inLineMode Then
             End If
             ' The tick is stamped both before and after the output, so the recorded time is when
             ' this output finished.
-            timeOfLastInLine = Environment.TickCount  '38.011'
+            timeOfLastInLine = Environment.TickCount
         Catch e As Exception
             Throw
         Finally
@@ -376,15 +372,15 @@ Partial Public Class IxtaRelSO
     ''' Adds one solid, double, broken or chain line as D segments. It returns the extent along the
     ''' script Y axis: the thickness for horizontal lines, or the length for vertical ones.
     ''' </summary>
-    Private Function DrawOneLine(ByVal position As Integer, ByVal length As Integer, ByVal direction As LineDirection, ByVal lineWidth As Integer, ByVal style As LineStyle) As Single '33.006'
+    Private Function DrawOneLine(ByVal position As Integer, ByVal length As Integer, ByVal direction As LineDirection, ByVal lineWidth As Integer, ByVal style As LineStyle) As Single
         Dim Len As Single = LDS2POSUnitConverter.ToLDS2Units(Me, length)
         ' The segment count scales with the length. For solid styles it is forced to 1, so that
         ' widthLDS2w = 4 and 4*width equals the full length in a single segment.
-        Dim D As Integer = Len * 2.5 + (2.5)   '24.012-'
+        Dim D As Integer = Len * 2.5 + (2.5)
         Dim widthLDS2w As Integer = 4
         Dim ratio As Single = 1.0F
         If style = LineStyle.SingleSolid Or style = LineStyle.DoubleSolid Then
-            D = 1 '24.012+'
+            D = 1
         ElseIf style = LineStyle.Broken Then
             widthLDS2w = D * 4
             ' Broken: the segments step 4*width apart with 2*width pieces. The ratio W/(W-2) makes
@@ -394,7 +390,7 @@ Partial Public Class IxtaRelSO
             ' Chain: long 3*width and short width pieces alternate. An odd D makes the line both
             ' start and end with a long piece. Together with the ratio W/(W-1), this ends it
             ' exactly at Len, because (4D-1)*width = Len.
-            If (D Mod 2 = 0) Then D += 1 '33.006++'
+            If (D Mod 2 = 0) Then D += 1
             widthLDS2w = D * 4
             ratio = widthLDS2w / (widthLDS2w - 1)
         End If
@@ -403,20 +399,20 @@ Partial Public Class IxtaRelSO
         Dim widthLDS2 As Single = LDS2POSUnitConverter.ToLDS2Units(Me, lineWidth) : If style = LineStyle.DoubleSolid Then widthLDS2 *= 2
 
         Dim width As Single = Len * ratio / widthLDS2w
-        Dim widthoflength1 As Single = 4 * width, widthoflength2 As Single = 0      '5.011-      6.002+
-        Dim widthlength1 As Single = widthLDS2, widthlength2 As Single = widthLDS2  '5.011-
-        Dim width1 As Single = 0          '6.010+
+        Dim widthoflength1 As Single = 4 * width, widthoflength2 As Single = 0
+        Dim widthlength1 As Single = widthLDS2, widthlength2 As Single = widthLDS2
+        Dim width1 As Single = 0
         If style = LineStyle.Chain Then
             widthoflength1 = width * 3
             widthoflength2 = width
             width1 = width
         ElseIf style = LineStyle.Broken Then
             widthoflength1 = width * 2
-            widthoflength2 = width * 2  '9.02'   6.010+
+            widthoflength2 = width * 2
         End If
 
-        Dim ygrafwidth1 As Single = width * 4, xgrafwidth1 As Single = 0 '12.04-
-        Dim xline As Single = Len, yline As Single = widthLDS2          '12.04
+        Dim ygrafwidth1 As Single = width * 4, xgrafwidth1 As Single = 0
+        Dim xline As Single = Len, yline As Single = widthLDS2
         Dim xwidth1 As Single = width1, ywidth1 As Single = 0
 
         ' For vertical lines the roles of X and Y are swapped: piece sizes, stepping and offsets.
@@ -425,10 +421,10 @@ Partial Public Class IxtaRelSO
             widthlength2 = widthoflength2
             widthoflength1 = widthLDS2
             widthoflength2 = widthLDS2
-            ygrafwidth1 = 0      '12.04-
+            ygrafwidth1 = 0
             xgrafwidth1 = width * 4
-            xline = widthLDS2             '12.04
-            yline = Len               '12.04
+            xline = widthLDS2
+            yline = Len
             xwidth1 = 0 : ywidth1 = width1
         End If
 
@@ -477,25 +473,25 @@ Partial Public Class IxtaRelSO
     ''' </summary>
     Public Overrides Sub DrawRuledLine(ByVal station As PrinterStation, ByVal positionList As String, ByVal direction As LineDirection, ByVal lineWidth As Integer, ByVal style As LineStyle, ByVal lineColor As Integer)
         writer.WriteOther(getTimeNowString() & ": DrawRuledLine: " & positionList & "," & direction.ToString() & "," & lineWidth.ToString() & "," & style.ToString() & Environment.NewLine)
-        Dim outputID As Integer = -1, restoreTransactionPosition As Integer '13.009++'
+        Dim outputID As Integer = -1, restoreTransactionPosition As Integer
         Try
             If Not AsyncMode Then asyncModeMutex.WaitOne() Else outputID = incrementAndGetOutputIDSemaphored()
             timeOfLastInLine = Environment.TickCount
             ' The position is saved and restored below. Outside an in-line transaction the lines
             ' are laid out from position 0.
             restoreTransactionPosition = TransactionPagePosition
-            If Not inLineAndTransaction Then TransactionPagePosition = 0  '38.011'
-            inLineTemp = inLineMode : If inLineTemp AndAlso Not inLineAndTransaction Then startInLineTransaction()  '38.011'
+            If Not inLineAndTransaction Then TransactionPagePosition = 0
+            inLineTemp = inLineMode : If inLineTemp AndAlso Not inLineAndTransaction Then startInLineTransaction()
             If inPageMode Or inTransactionMode Then
-                Dim thisArray() As String = positionList.Split(";"c), posy As Single, widthx As Integer, singleLength As Single '24.011+'
+                Dim thisArray() As String = positionList.Split(";"c), posy As Single, widthx As Integer, singleLength As Single
                 ' Inside an in-line transaction with rotation 0 or 270, the position first
                 ' advances by the largest extent in dots before anything is drawn. That extent is
                 ' the thickness, doubled for double solid, for horizontal lines, and the length
                 ' for vertical ones.
                 If inLineAndTransaction Then
                     Dim maxLength As Integer = 0, lineWidthDots As Integer = LDS2POSUnitConverter.POSToPOS(lineWidth, MapMode, MapMode.Dots), replace As Integer = 0
-                    If style = LineStyle.DoubleSolid Then lineWidthDots = lineWidthDots * 2  '29.00++'
-                    For counter As Integer = 0 To thisArray.Length - 1  '24.011+'
+                    If style = LineStyle.DoubleSolid Then lineWidthDots = lineWidthDots * 2
+                    For counter As Integer = 0 To thisArray.Length - 1
                         Try
                             Dim spaceLength As Integer = 0
                             If thisArray(counter).Contains(",") Then
@@ -509,7 +505,7 @@ Partial Public Class IxtaRelSO
                         Catch ex As Exception
                         End Try
                     Next counter
-                    If rotation = 0 Or rotation = 270 Then TransactionPagePosition += maxLength '13.009++'
+                    If rotation = 0 Or rotation = 270 Then TransactionPagePosition += maxLength
                 End If
                 posy = 0
                 For counter As Integer = 0 To thisArray.Length - 1
@@ -522,26 +518,26 @@ Partial Public Class IxtaRelSO
                             If (rotation = 0 Or rotation = 270) AndAlso singleLength > posy Then posy = singleLength
                         Else : If thisArray(counter) = "" Then Continue For
                             Dim currentLength As Integer = Integer.Parse(thisArray(counter))
-                            singleLength = DrawOneLine(0, currentLength, direction, lineWidth, style)  '24.011+'
+                            singleLength = DrawOneLine(0, currentLength, direction, lineWidth, style)
                             If (rotation = 0 Or rotation = 270) AndAlso singleLength > posy Then posy = singleLength
                         End If
                     Catch ex As Exception
                     End Try
-                Next counter  '13.009'
+                Next counter
                 widthx = LDS2POSUnitConverter.ToDots(Me, posy)
                 ' With rotation 0 or 270, the page grows by the largest extent that DrawOneLine
                 ' returned.
                 If (rotation = 0 Or rotation = 270) AndAlso posy > 0 Then
                     TransactionPageSize = New Rectangle(TransactionPageSize.X, TransactionPageSize.Y, TransactionPageSize.Width, TransactionPageSize.Height + widthx)
-                ElseIf (rotation = 90 Or rotation = 180) AndAlso Not inLineAndTransaction Then '13.009+'
+                ElseIf (rotation = 90 Or rotation = 180) AndAlso Not inLineAndTransaction Then
                     widthx = -1 * TransactionPagePosition
                     TransactionPageSize = New Rectangle(TransactionPageSize.X, TransactionPageSize.Y, TransactionPageSize.Width, TransactionPageSize.Height + widthx)
-                End If '13.009-'
-            End If '24.011+ > 33.006'
+                End If
+            End If
             TransactionPagePosition = restoreTransactionPosition
             ' Inside an in-line transaction the restored position is replaced by the page end, so
             ' that the next output follows the lines.
-            If inLineAndTransaction Then TransactionPagePosition = TransactionPageSize.Height    '38.011'
+            If inLineAndTransaction Then TransactionPagePosition = TransactionPageSize.Height
             timeOfLastInLine = Environment.TickCount
         Catch e As Exception
             Throw

@@ -11,11 +11,6 @@ Imports System.Threading
 Partial Public Class IxtaRelSO
     Inherits PosPrinterBase
 
-#Region "instance variable declarations"
-
-
-#End Region
-
 #Region "Added PosPrinterBase Required Methods and Property Setters"
 
     Public Overloads Overrides Function DirectIO(ByVal command As Integer, ByVal data As Integer, ByVal Output As Object) As DirectIOData

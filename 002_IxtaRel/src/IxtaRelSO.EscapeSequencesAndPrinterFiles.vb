@@ -5,10 +5,6 @@ Imports Microsoft.PointOfService.BasicServiceObjects
 Partial Public Class IxtaRelSO
     Inherits PosPrinterBase
 
-#Region "Properties"
-
-#End Region
-
 #Region "DorbeTra Specific Methods"
 
     ''' <summary>

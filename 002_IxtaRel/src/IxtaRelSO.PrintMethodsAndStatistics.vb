@@ -10,11 +10,6 @@ Imports System.Collections.Generic
 Partial Public Class IxtaRelSO
     Inherits BaseServiceObjects.PosPrinterBase
 
-    ' Variables importantes pour la gestion globale de l'imprimante
-#Region " Variables "
-
-#End Region
-
     Public Overrides Sub PrintBitmap(ByVal station As PrinterStation, ByVal fileName As String, ByVal width As Integer, ByVal alignment As Integer)
         writer.WriteOther(getTimeNowString() + ": PrintBitmap: " + fileName + ", " + width.ToString + ", " + alignment.ToString + System.Environment.NewLine)
 
@@ -242,7 +237,7 @@ Partial Public Class IxtaRelSO
     End Sub
 
 
-#Region "07-PrintImmediate"
+#Region "PrintImmediate"
     Public Overrides Sub PrintImmediate(ByVal station As PrinterStation, ByVal data As String)
         writer.WriteOther(getTimeNowString() + ": printImmediate: " + data + System.Environment.NewLine)
 
@@ -287,7 +282,7 @@ Partial Public Class IxtaRelSO
     End Sub
 #End Region
 
-#Region "09-CutPaper"
+#Region "CutPaper"
     Public Overrides Sub CutPaper(ByVal percentage As Integer)
         writer.WriteOther(getTimeNowString() + ": CutPaper: " + percentage.ToString() + System.Environment.NewLine)
 
@@ -333,7 +328,7 @@ Partial Public Class IxtaRelSO
     End Sub
 #End Region
 
-#Region "14-PageModePrint"
+#Region "PageModePrint"
     Public Overrides Sub PageModePrint(ByVal control As PageModePrintControl)
         writer.WriteOther(getTimeNowString() + ": PageModePrint: " + control.ToString() + System.Environment.NewLine)
         If control = PageModePrintControl.PageMode Then
@@ -370,7 +365,7 @@ Partial Public Class IxtaRelSO
     End Sub
 #End Region
 
-#Region "04-RotatePrint"
+#Region "RotatePrint"
     Public Overrides Sub RotatePrint(ByVal station As PrinterStation, ByVal rotation As PrintRotation)
         writer.WriteOther(getTimeNowString() + ": RotatePrint: " + rotation.ToString() + System.Environment.NewLine)
 
@@ -417,7 +412,7 @@ Partial Public Class IxtaRelSO
     End Sub
 #End Region
 
-#Region "15-ClearPrintArea"
+#Region "ClearPrintArea"
     Public Overrides Sub ClearPrintArea()
         writer.WriteOther(getTimeNowString() + ": ClearPrintArea" + System.Environment.NewLine)
         ' Outside page mode this call does nothing.
@@ -427,7 +422,7 @@ Partial Public Class IxtaRelSO
     End Sub
 #End Region
 
-#Region "29-SetBitmap"
+#Region "SetBitmap"
     Public Overrides Sub SetBitmap(ByVal bitmapNumber As Integer, ByVal station As PrinterStation, ByVal fileName As String, ByVal width As Integer, ByVal alignment As Integer)
         writer.WriteOther(getTimeNowString() + ": SetBitmap: " + fileName + ", " + width.ToString() + System.Environment.NewLine)
         inLineTransactionTimeout = pauseInLineTransactionTimeout
@@ -501,7 +496,7 @@ Partial Public Class IxtaRelSO
     End Sub
 #End Region
 
-#Region "30-SetLogo"
+#Region "SetLogo"
     Public Overrides Sub SetLogo(ByVal location As PrinterLogoLocation, ByVal data As String)
 
         MyBase.SetLogo(location, data)
@@ -515,7 +510,7 @@ Partial Public Class IxtaRelSO
     End Sub
 #End Region
 
-#Region "40-ClearOutput"
+#Region "ClearOutput"
     Public Overrides Sub ClearOutput()
         writer.WriteOther(getTimeNowString() + ": ClearOutput" + System.Environment.NewLine)
         ' Rotation and temporary images are always reset. Page mode then goes through Cancel,
@@ -543,9 +538,9 @@ Partial Public Class IxtaRelSO
 #End Region
 
 
-#Region "701-RetreiveStatistics"
+#Region "RetrieveStatistics"
     ''' <summary>
-    ''' Met à jour les statistiques
+    ''' Updates the statistics.
     ''' </summary>
     Public Sub updateStatisticsValues()
         writer.WriteOther(getTimeNowString() + ": updateStatisticsValues" + System.Environment.NewLine)
@@ -638,7 +633,7 @@ Partial Public Class IxtaRelSO
     End Function
 #End Region
 
-#Region "702-UpdateStatistics"
+#Region "UpdateStatistics"
     Public Overrides Sub UpdateStatistic(ByVal name As String, ByVal value As Object)
         ' The arguments are ignored, and the whole set is queried again from the printer.
         updateStatisticsValues()

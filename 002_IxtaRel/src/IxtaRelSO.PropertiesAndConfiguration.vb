@@ -48,7 +48,7 @@ Partial Public Class IxtaRelSO
         Me.Properties.CapRecBitmap = True
         Me.Properties.CapRecBold = True
         Me.Properties.CapRecCartridgeSensor = 0
-        Me.Properties.CapRecColor = PrinterColors.Primary  ' R.7 indicate only the basic
+        Me.Properties.CapRecColor = PrinterColors.Primary  ' indicate only the basic
 
         ' No support for any colors except default.
         ' printer color is supported.

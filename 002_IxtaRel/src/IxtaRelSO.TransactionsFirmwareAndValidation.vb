@@ -8,14 +8,10 @@ Imports Microsoft.PointOfService.BaseServiceObjects
 
 
 #Disable Warning BC42105 ' Function doesn't return a value on all code paths
-#Disable Warning BC42105 ' Function doesn't return a value on all code paths
 Partial Public Class IxtaRelSO
     Inherits PosPrinterBase
 
 
-#Region " private variables "
-
-#End Region
 #Region " printing methods "
 
     Public Overrides Sub MarkFeed(ByVal type As Microsoft.PointOfService.PrinterMarkFeeds)
@@ -511,5 +507,4 @@ Partial Public Class IxtaRelSO
 
 #End Region
 End Class
-#Enable Warning BC42105 ' Function doesn't return a value on all code paths
 #Enable Warning BC42105 ' Function doesn't return a value on all code paths
