@@ -125,7 +125,7 @@ Partial Public Class IxtaRelSO
 
 
                         For i As Integer = 0 To temp.Length - 1
-                            If temp(i) = ChrW(10) Then
+                            If temp(i) = ControlChars.Lf Then
                                 newLineCount += 1
                             End If
                         Next
@@ -544,7 +544,7 @@ Partial Public Class IxtaRelSO
                     ' A line feed is put in front, so the first element is always empty; "A" &
                     ' vbCrLf & "B" becomes {"", "A", "B"}. The empty entry prints nothing but
                     ' still counts as a line in the spacing and size sums below.
-                    Dim addstrings() As String = (ChrW(10).ToString & data.Replace(Environment.NewLine, CChar(ChrW(10)).ToString).ToString).Split(CChar(ChrW(10)))
+                    Dim addstrings() As String = (vbLf & data.Replace(Environment.NewLine, vbLf)).Split(ControlChars.Lf)
 
                     ' This exit is inside the Try, so the Finally still releases the mutex or
                     ' completes the output ID.

@@ -39,7 +39,7 @@ Partial Public Class IxtaRelSO
                 ' throws, the old value is not restored.
                 reverseVideo = data.enabled
                 If (data.dataAfterTerminator.Length > 0) Then
-                    PrintNormal(2, data.dataAfterTerminator)
+                    PrintNormal(PrinterStation.Receipt, data.dataAfterTerminator)
                     reverseVideo = oldReverseVideoSetting
                 End If
             ElseIf (data.terminator = "bC") Then
@@ -95,7 +95,7 @@ Partial Public Class IxtaRelSO
                 End If
 
                 If (data.dataAfterTerminator.Length > 0) Then
-                    PrintNormal(2, data.dataAfterTerminator)
+                    PrintNormal(PrinterStation.Receipt, data.dataAfterTerminator)
                     currentFont = oldFont
                 End If
 
@@ -121,7 +121,7 @@ Partial Public Class IxtaRelSO
 
 
                 If (data.dataAfterTerminator.Length > 0) Then
-                    PrintNormal(2, data.dataAfterTerminator)
+                    PrintNormal(PrinterStation.Receipt, data.dataAfterTerminator)
                     setScales(oldScaleX, oldScaleY)
                 End If
             ElseIf (data.terminator = "hC") Then
@@ -133,7 +133,7 @@ Partial Public Class IxtaRelSO
                 setScaleX(CInt(data.decimalData))
 
                 If (data.dataAfterTerminator.Length > 0) Then
-                    PrintNormal(2, data.dataAfterTerminator)
+                    PrintNormal(PrinterStation.Receipt, data.dataAfterTerminator)
                     setScaleX(oldScaleX)
                 End If
 
@@ -145,7 +145,7 @@ Partial Public Class IxtaRelSO
                 setScaleY(CInt(data.decimalData))
 
                 If (data.dataAfterTerminator.Length > 0) Then
-                    PrintNormal(2, data.dataAfterTerminator)
+                    PrintNormal(PrinterStation.Receipt, data.dataAfterTerminator)
                     setScaleY(oldScaleY)
                 End If
 
@@ -156,7 +156,7 @@ Partial Public Class IxtaRelSO
                 textJustification = "12"
 
                 If (data.dataAfterTerminator.Length > 0) Then
-                    PrintNormal(2, data.dataAfterTerminator)
+                    PrintNormal(PrinterStation.Receipt, data.dataAfterTerminator)
                     textJustification = oldTextJustification
                 End If
             ElseIf (data.terminator = "lA") Then
@@ -165,7 +165,7 @@ Partial Public Class IxtaRelSO
                 textJustification = "11"
 
                 If (data.dataAfterTerminator.Length > 0) Then
-                    PrintNormal(2, data.dataAfterTerminator)
+                    PrintNormal(PrinterStation.Receipt, data.dataAfterTerminator)
                     textJustification = oldTextJustification
                 End If
             ElseIf (data.terminator = "rA") Then
@@ -174,7 +174,7 @@ Partial Public Class IxtaRelSO
                 textJustification = "13"
 
                 If (data.dataAfterTerminator.Length > 0) Then
-                    PrintNormal(2, data.dataAfterTerminator)
+                    PrintNormal(PrinterStation.Receipt, data.dataAfterTerminator)
                     textJustification = oldTextJustification
                 End If
             ElseIf (data.terminator.EndsWith("P")) Then

@@ -23,7 +23,7 @@ Partial Public Class IxtaRelSO
         Me.AsyncMode = False 'Synchronous
 
         'Printer Properties
-        Me.Properties.CharacterSetList = New Integer() {998}       ' indicate that foreign language features are not supported.
+        Me.Properties.CharacterSetList = New Integer() {CharacterSetCapability.Ascii}       ' indicate that foreign language features are not supported.
         Me.Properties.CapCharacterSet = CharacterSetCapability.Ascii
         Me.Properties.CapConcurrentJrnRec = False
         Me.Properties.CapConcurrentJrnSlp = False
@@ -92,7 +92,7 @@ Partial Public Class IxtaRelSO
         Me.Properties.CapSlpUnderline = False
         Me.Properties.CapTransaction = True
         ' 998 is the only entry in CharacterSetList, so the selected set must stay in that list.
-        CharacterSet = 998       ' chose default
+        CharacterSet = CharacterSetCapability.Ascii       ' chose default
         Me.Properties.CoverOpen = False       ' cover is open?
         Me.Properties.ErrorLevel = PrinterErrorLevel.None
         ' main error is okay

@@ -170,7 +170,7 @@ Partial Public Class IxtaRelSO
             ' Reset so the countdown reads 0 whenever no update is running.
             Me.secondsUntilTimeout = 0
             Me.firmwareUpdateInProgress = False
-            If elapsedTime >= 300000 Then
+            If elapsedTime >= totalTime Then
                 Me.QueueEvent(New Microsoft.PointOfService.DirectIOEventArgs(11, 0, "Firmware Update Timed Out"))
                 Throw New PosControlException("Firmware Update Timed Out", ErrorCode.Timeout)
             End If

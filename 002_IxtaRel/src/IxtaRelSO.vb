@@ -100,8 +100,8 @@ Partial Public Class IxtaRelSO
             ' The only supported value is stored before the check. A rejected set still leaves the
             ' property at 998 rather than at the caller's value. The journal and slip setters
             ' below follow the same pattern.
-            MyBase.CharacterSet = 998
-            If value <> 998 Then
+            MyBase.CharacterSet = CharacterSetCapability.Ascii
+            If value <> CharacterSetCapability.Ascii Then
                 Throw New PosControlException("Character sets other than ASCII are not supported.", ErrorCode.Illegal)
             End If
         End Set
