@@ -184,7 +184,7 @@ Partial Public Class IxtaRelSO
             Dim commands() As String
             ' Splitting on "^" removes the marker, so it is put back; only pieces that contain
             ' ")" are treated as commands.
-            commands = Output.ToString.Split(CChar("^"))
+            commands = Output.ToString.Split("^"c)
 
             For Each s As String In commands
                 If s.Contains(")") Then
@@ -199,7 +199,7 @@ Partial Public Class IxtaRelSO
                         ' registry under the device path and serial number.
                         If s.StartsWith("^D200") Then
                             Try
-                                Dim vals() As String = s.Trim.Replace("^D200)", "").Split(CChar(","))
+                                Dim vals() As String = s.Trim.Replace("^D200)", "").Split(","c)
                                 pageSizeX = LDS2POSUnitConverter.ToDotsFrom(Single.Parse(vals(0)), lds2Units)
                                 pageSizeY = LDS2POSUnitConverter.ToDotsFrom(Single.Parse(vals(1)), lds2Units)
                                 My.Computer.Registry.SetValue("HKEY_CURRENT_USER\TelviVel\" & DevicePath & "\" & serialNum, "D200", s)
@@ -221,7 +221,7 @@ Partial Public Class IxtaRelSO
             'Removes the specified commands in the script.
             writer.WriteOther(getTimeNowString() & ": DirectIO command 4: " & Output.ToString & Environment.NewLine)
             Dim commands() As String
-            commands = Output.ToString.Split(CChar("^"))
+            commands = Output.ToString.Split("^"c)
             For Each s As String In commands
                 If s.Contains(")") Then
                     s = "^" & s
@@ -338,7 +338,7 @@ Partial Public Class IxtaRelSO
         dpi = 8
         For i As Integer = 1 To 3
             If dpiString.Contains(",") Then
-                If Single.TryParse(dpiString.Split(CChar(","))(1), dpi) Then
+                If Single.TryParse(dpiString.Split(","c)(1), dpi) Then
                     writer.WriteOther(getTimeNowString() & ": Open DPI Retrieved: " & dpiString & Environment.NewLine)
                     Exit For
                 End If
@@ -361,7 +361,7 @@ Partial Public Class IxtaRelSO
         ' The value is scaled by 25.4; the default of 8 becomes 203.2.
         dpi = dpi * 25.4
 
-        dotCount = Integer.Parse(dpiString.Split(CChar(","))(0))
+        dotCount = Integer.Parse(dpiString.Split(","c)(0))
 
         Dim d200Param As String = CType(My.Computer.Registry.GetValue("HKEY_CURRENT_USER\TelviVel\" & DevicePath & "\" & serialNum, "D200", ""), String)
         d200Param = getD200FromConfigurationProperties()
@@ -490,7 +490,7 @@ Partial Public Class IxtaRelSO
 
             ' Text that contains ESC "|" sequences goes to the escape parser instead of the
             ' layout code below.
-            If data.Contains(ChrW(27) & CChar("|")) Then
+            If data.Contains(ChrW(27) & "|") Then
                 parseEscapeSequences(data)
             ElseIf Me.inPageMode Then
 

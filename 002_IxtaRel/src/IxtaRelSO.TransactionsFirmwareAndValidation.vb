@@ -145,7 +145,7 @@ Partial Public Class IxtaRelSO
             ' on one stops the rest.
             Dim filenames As String() = Directory.GetFiles(firmwareFileName)
             For index As Integer = 0 To filenames.Length - 1 Step 1
-                Me.UpdateFirmware(filenames(CInt(index)))
+                Me.UpdateFirmware(filenames(index))
             Next
         Else
             Dim fileBytes = File.ReadAllBytes(firmwareFileName)

@@ -34,12 +34,12 @@ Public Module LDS2POSUnitConverter
 
             Return CType(POSMeasurement, Single) / pointsPerMillimeter
         ElseIf fromMapMode = Microsoft.PointOfService.MapMode.English Then
-            Return CType((CType(POSMeasurement, Single) / 1000) * 25.4, Single)
+            Return CType(POSMeasurement, Single) / 1000 * 25.4
         ElseIf fromMapMode = Microsoft.PointOfService.MapMode.Metric Then
             Return CType(POSMeasurement, Single) / 100
         ElseIf fromMapMode = Microsoft.PointOfService.MapMode.Twips Then
             'Not sure about this one.
-            Return CType((CType(POSMeasurement, Single) / 1440) * 25.4, Single)
+            Return CType(POSMeasurement, Single) / 1440 * 25.4
         Else
             ' -1 marks an unhandled mode, yet a real input gives it too, such as -100 in Metric.
             Return -1
@@ -53,13 +53,13 @@ Public Module LDS2POSUnitConverter
     Public Function ToInchesFrom(ByVal POSMeasurement As Integer, ByVal fromMapMode As Microsoft.PointOfService.MapMode) As Single
         If fromMapMode = Microsoft.PointOfService.MapMode.Dots Then
             ' Example at 200 dpi: 300 dots is 1.5 inches; 2540 Metric or 1440 Twips is 1 inch.
-            Return CType(POSMeasurement, Single) / CType(LDS2POSUnitConverter.dpi, Single)
+            Return CType(POSMeasurement, Single) / LDS2POSUnitConverter.dpi
         ElseIf fromMapMode = Microsoft.PointOfService.MapMode.English Then
-            Return CType(POSMeasurement, Single) / CType(1000, Single)
+            Return CType(POSMeasurement, Single) / 1000
         ElseIf fromMapMode = Microsoft.PointOfService.MapMode.Metric Then
-            Return CType(POSMeasurement, Single) / CType(2540, Single)
+            Return CType(POSMeasurement, Single) / 2540
         ElseIf fromMapMode = Microsoft.PointOfService.MapMode.Twips Then
-            Return CType(POSMeasurement, Single) / CType(1440, Single)
+            Return CType(POSMeasurement, Single) / 1440
         Else
             Return -1
         End If
@@ -165,9 +165,9 @@ Public Module LDS2POSUnitConverter
         ' newUnits is the target and the value is assumed to be in the other unit; passing the
         ' unit it is already in still scales it by 25.4.
         If newUnits = LDS2Measurement.Millimeters Then
-            Return CType(LDS2MeasurementValue * 25.4, Single)
+            Return LDS2MeasurementValue * 25.4
         ElseIf newUnits = LDS2Measurement.Inches Then
-            Return CType(LDS2MeasurementValue / 25.4, Single)
+            Return LDS2MeasurementValue / 25.4
         Else
             Return -1
         End If
