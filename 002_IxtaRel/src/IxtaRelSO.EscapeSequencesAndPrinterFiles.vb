@@ -606,8 +606,7 @@ Partial Public Class IxtaRelSO
         ' In VB a String compared to Nothing is True for "" as well, so an empty value is also
         ' rewritten as "".
         If result = Nothing Then
-            Dim tempString As String = ""
-            My.Computer.Registry.SetValue("HKEY_CURRENT_USER\TelviVel\" + DevicePath & "\" & serialNum, "Files", tempString)
+            My.Computer.Registry.SetValue("HKEY_CURRENT_USER\TelviVel\" + DevicePath & "\" & serialNum, "Files", "")
             result = ""
         End If
 

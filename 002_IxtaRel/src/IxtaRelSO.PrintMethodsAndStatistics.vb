@@ -481,8 +481,7 @@ Partial Public Class IxtaRelSO
             End If
             DirectIO(0, 1, "^D340)" + imageName + "," + da.Length.ToString() + "," + u)
 
-            Dim elistened As String
-            elistened = DirectIO(0, 1, da).Object.ToString
+            DirectIO(0, 1, da)
             ' The number is mapped only after both writes succeed. On failure any earlier mapping
             ' is kept.
             bitmapNumbers(bitmapNumber) = imageName

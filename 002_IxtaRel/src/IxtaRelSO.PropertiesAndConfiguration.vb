@@ -233,23 +233,19 @@ Partial Public Class IxtaRelSO
     'Tries by standard API to get the bytes from a bitmap filepath.
     Public Function attemptToGetBitmapData(ByVal filepath As String) As Byte()
         Try
-            Dim retMe = File.ReadAllBytes(filepath)
-            Return retMe
+            Return File.ReadAllBytes(filepath)
         Catch ex As Exception
             Try
                 Dim wc As New WebClient
-                Dim retMe = wc.DownloadData(filepath)
-                Return retMe
+                Return wc.DownloadData(filepath)
             Catch ex2 As Exception
                 Try
                     Dim wc As New WebClient
-                    Dim retMe = wc.DownloadData("http://" & filepath)
-                    Return retMe
+                    Return wc.DownloadData("http://" & filepath)
                 Catch ex3 As Exception
                     Try
                         Dim wc As New WebClient
-                        Dim retMe = wc.DownloadData("https://" & filepath)
-                        Return retMe
+                        Return wc.DownloadData("https://" & filepath)
                     Catch ex4 As Exception
                         QueueEvent(New DirectIOEventArgs(13, 0, "Bitmap file path could not be read or downloaded."))
                         Return Nothing
@@ -377,8 +373,7 @@ Partial Public Class IxtaRelSO
         ' Field order must match the indexes read in setConfigurationPropertiesFromD200ParamsArray
         ' (0 width through 7 yOffset). The result ends in a newline, which
         ' setConfigurationPropertiesFromD200 trims off.
-        Dim retMe As String = "^D200)" & x & "," & y & "," & gap & "," & drm & "," & speed & "," & det & "," & xOff & "," & yOff & Environment.NewLine
-        Return retMe
+        Return "^D200)" & x & "," & y & "," & gap & "," & drm & "," & speed & "," & det & "," & xOff & "," & yOff & Environment.NewLine
     End Function
 
     Public Sub setConfigurationPropertiesFromD200ParamsArray(ByVal D200Params() As String)

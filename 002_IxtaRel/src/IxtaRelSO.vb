@@ -513,7 +513,6 @@ Partial Public Class IxtaRelSO
             Try
                 Dim currentFontSize As Integer = Integer.Parse(currentFontVal.Split("_"c)(1))
                 Dim newFontSize As Integer = Integer.Parse(value.Split("_"c)(1))
-                Dim LineSpacing As Integer = Me.RecLineSpacing
                 Me.RecLineHeight = (Convert.ToSingle(newFontSize) / Convert.ToSingle(currentFontSize) * Me.RecLineHeight)
                 Me.RecLineSpacing = (Convert.ToSingle(newFontSize) / Convert.ToSingle(currentFontSize) * Me.RecLineSpacing)
                 resetLineChars()
@@ -671,7 +670,6 @@ Partial Public Class IxtaRelSO
     Public Overrides Function CheckHealth(ByVal level As HealthCheckLevel) As String
         Writer.WriteOther(getTimeNowString() & ": CheckHealth" & System.Environment.NewLine)
         Dim waiting As Integer
-        Dim status As Char() = New Char() {}
         Dim returnStatus As String = "No Communication with Printer"
         Dim urgent As String
         If firmwareUpdateInProgress = True Then

@@ -289,10 +289,7 @@ Public Class LDS2Script
             If Not command.EndsWith(Environment.NewLine) Then
                 command += Environment.NewLine
             End If
-            Dim onlySetOnce As Boolean = False
-            If Not onlySetOnce Then
-                FNList.Add(command)
-            End If
+            FNList.Add(command)
         Catch ex As Exception
 
         End Try
