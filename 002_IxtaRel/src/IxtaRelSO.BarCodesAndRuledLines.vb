@@ -196,29 +196,29 @@ Partial Public Class IxtaRelSO
                     script.AddBarCode(data, X, Y, "@i25", CStr(widthDots), CStr(heightLDS2), "2:1", "", thisBarCodesRotation, "")
                 ElseIf (symbology And symbologyMask) = &HCB Then
                     newData = ""
-                    Dim razmer As String = ""
-                    Dim razmersystem As String = "4"
-                    Dim razmer1 As String = "auto"
+                    Dim dimensions As String = ""
+                    Dim moduleSize As String = "4"
+                    Dim encodingScheme As String = "auto"
                     If symbology > &H1F5 Then
-                        Dim razmerlevo As Integer = LDS2POSBarCodeConverter.DataMatrixLeftDimension(symbology)
-                        Dim razmerpravo As Integer = LDS2POSBarCodeConverter.DataMatrixRightDimension(symbology)
-                        razmer1 = LDS2POSBarCodeConverter.DataMatrixEncodingScheme(symbology)
+                        Dim leftDimension As Integer = LDS2POSBarCodeConverter.DataMatrixLeftDimension(symbology)
+                        Dim rightDimension As Integer = LDS2POSBarCodeConverter.DataMatrixRightDimension(symbology)
+                        encodingScheme = LDS2POSBarCodeConverter.DataMatrixEncodingScheme(symbology)
                         ' The module size is taken from the width across the right dimension, or
                         ' else from the height down the left dimension. Example: a 24X24 matrix
                         ' with 96 dots of width gives 4. If neither width nor height is positive,
                         ' the size stays 4. It never goes below 1.
-                        If (razmerlevo > 0 And razmerpravo > 0) Then
-                            razmer = razmerlevo.ToString & "X" & razmerpravo.ToString
+                        If (leftDimension > 0 And rightDimension > 0) Then
+                            dimensions = leftDimension.ToString & "X" & rightDimension.ToString
                             Dim p As Integer = 4
                             If width > 0 Then
-                                Dim razmerherenje As Single = LDS2POSUnitConverter.POSToDots(width, MapMode)
-                                p = razmerherenje / razmerpravo
+                                Dim sizeDots As Single = LDS2POSUnitConverter.POSToDots(width, MapMode)
+                                p = sizeDots / rightDimension
                             ElseIf height > 0 Then
-                                Dim razmerherenje As Single = LDS2POSUnitConverter.POSToDots(height, MapMode)
-                                p = razmerherenje / razmerlevo
+                                Dim sizeDots As Single = LDS2POSUnitConverter.POSToDots(height, MapMode)
+                                p = sizeDots / leftDimension
                             End If
                             If p < 1 Then p = 1
-                            razmersystem = p.ToString
+                            moduleSize = p.ToString
                         End If
                     End If
                     If inTransactionMode AndAlso alignment = -3 Then
@@ -239,12 +239,12 @@ Partial Public Class IxtaRelSO
                             If textPosition = BarCodeTextPosition.Below Then X += LDS2POSUnitConverter.ToLDS2Units(Me, RecLineSpacing)
                         End If
                     End If
-                    script.AddDataMatrix(data, X, Y, razmer, razmer1, razmersystem, (LDS2POSBarCodeConverter.DataMatrixTilde(symbology)).ToString, thisBarCodesRotation)
+                    script.AddDataMatrix(data, X, Y, dimensions, encodingScheme, moduleSize, (LDS2POSBarCodeConverter.DataMatrixTilde(symbology)).ToString, thisBarCodesRotation)
                 ElseIf (symbology And symbologyMask) = &HC9 Then
                     newData = ""
-                    Dim razmer2 As String = ""
-                    Dim schita As String = "1:3"
-                    Dim EEC As String = ""
+                    Dim codewordCount As String = ""
+                    Dim moduleRatio As String = "1:3"
+                    Dim errorCorrection As String = ""
                     Dim rows As Integer = LDS2POSBarCodeConverter.PDF417VerticalScale(symbology)
                     If rows < 1 Then rows = 1
                     Dim columns As Integer = LDS2POSBarCodeConverter.PDF417HorizontalScale(symbology)
@@ -253,9 +253,9 @@ Partial Public Class IxtaRelSO
                     ' A codeword count outside 1–30 falls back to 3. An ECC number above 8 is left
                     ' out by passing an empty string.
                     If codeword < 1 Or codeword > 30 Then codeword = 3
-                    razmer2 = codeword.ToString
+                    codewordCount = codeword.ToString
                     Dim ECC As Integer = LDS2POSBarCodeConverter.PDF417ECCNumber(symbology)
-                    If ECC <= 8 Then EEC = ECC.ToString
+                    If ECC <= 8 Then errorCorrection = ECC.ToString
                     ' Module width comes from 4 fixed columns plus the data columns, at 17 modules
                     ' each. Row height is kept at 3 times the module width. Example: 3 codewords
                     ' give 119 modules, so 476 dots give ratio 4 and "4:12".
@@ -263,13 +263,13 @@ Partial Public Class IxtaRelSO
                     Dim heightLDS2w As Integer = 3
                     Dim ratio As Integer = LDS2POSUnitConverter.POSToDots(width, MapMode) / Len : If ratio < 1 Then ratio = 1
                     If heightLDS2w < 3 * ratio Then heightLDS2w = 3 * ratio
-                    schita = ratio.ToString & ":" & heightLDS2w.ToString
+                    moduleRatio = ratio.ToString & ":" & heightLDS2w.ToString
                     If thisBarCodesRotation = 0 OrElse thisBarCodesRotation = 180 Then
                         If textPosition = BarCodeTextPosition.Above OrElse textPosition = BarCodeTextPosition.Below Then
                             If inLineAndTransaction Then Y -= LDS2POSUnitConverter.ToLDS2Units(Me, RecLineSpacing)
                         End If
                     End If
-                    script.AddBarCode(data, X, Y, "@pdf417", schita, CStr(columns), CStr(rows), razmer2, thisBarCodesRotation, EEC)
+                    script.AddBarCode(data, X, Y, "@pdf417", moduleRatio, CStr(columns), CStr(rows), codewordCount, thisBarCodesRotation, errorCorrection)
                 ElseIf LDS2POSBarCodeConverter.IsPostnet(symbology) Then
                     ' The width is 20 dots per character plus 40. Example: "12345" gives 140 dots.
                     ' Only the text offsets below use this width.

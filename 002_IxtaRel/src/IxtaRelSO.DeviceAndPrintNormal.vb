@@ -68,28 +68,28 @@ Partial Public Class IxtaRelSO
                     sPort.Write(drawString)
 
                 ElseIf outputObject.GetType Is GetType(Byte()) Then
-                    Dim drawString As Byte() = outputObject
-                    writer.WriteCommunication(getTimeNowString() & ": DirectIO command " & command.ToString & ": file of length " & drawString.Length.ToString & " bytes:")
-                    writer.WriteCommunication(drawString)
+                    Dim drawBytes As Byte() = outputObject
+                    writer.WriteCommunication(getTimeNowString() & ": DirectIO command " & command.ToString & ": file of length " & drawBytes.Length.ToString & " bytes:")
+                    writer.WriteCommunication(drawBytes)
                     writer.WriteCommunication(Environment.NewLine)
-                    sPort.Write(drawString, 0, drawString.Length)
+                    sPort.Write(drawBytes, 0, drawBytes.Length)
                     isFile = True
                 End If
 
                 If data = 0 Then
                     Dim keepGoing As Boolean = True
-                    Dim temp As String = ""
+                    Dim chunk As String = ""
 
                     ' With data = 0 the port is polled once a second until a poll returns nothing,
                     ' so every call takes at least one second.
                     While keepGoing
                         Thread.Sleep(1000)
-                        temp = sPort.ReadExisting
-                        If temp.Length > 0 Then
-                            writer.WriteCommunication(getTimeNowString() & ": DirectIO command " & command.ToString & " response chunk: " & temp & Environment.NewLine)
+                        chunk = sPort.ReadExisting
+                        If chunk.Length > 0 Then
+                            writer.WriteCommunication(getTimeNowString() & ": DirectIO command " & command.ToString & " response chunk: " & chunk & Environment.NewLine)
                         End If
-                        readData &= temp
-                        If temp.Length < 1 Then
+                        readData &= chunk
+                        If chunk.Length < 1 Then
 
                             keepGoing = False
                         End If
@@ -109,7 +109,7 @@ Partial Public Class IxtaRelSO
                     Dim effectiveTimeout As Integer = 1000
 
                     Dim timeoutTime As Long = Environment.TickCount
-                    Dim temp As String = ""
+                    Dim chunk As String = ""
                     ' The loop ends when the expected line feeds have arrived or when 1000 ms pass
                     ' with no new text; each non-empty chunk restarts the timer, so a long reply
                     ' that keeps arriving is not cut off.
@@ -118,22 +118,22 @@ Partial Public Class IxtaRelSO
                         If (Environment.TickCount - timeoutTime) >= effectiveTimeout Then
                             Exit While
                         End If
-                        temp = sPort.ReadExisting
-                        If temp.Length > 0 Then
-                            writer.WriteCommunication(getTimeNowString() & ": DirectIO command " & command.ToString & " response chunk: " & temp & Environment.NewLine)
+                        chunk = sPort.ReadExisting
+                        If chunk.Length > 0 Then
+                            writer.WriteCommunication(getTimeNowString() & ": DirectIO command " & command.ToString & " response chunk: " & chunk & Environment.NewLine)
                         End If
 
 
-                        For i As Integer = 0 To temp.Length - 1
-                            If temp(i) = ControlChars.Lf Then
+                        For i As Integer = 0 To chunk.Length - 1
+                            If chunk(i) = ControlChars.Lf Then
                                 newLineCount += 1
                             End If
                         Next
-                        readData &= temp
+                        readData &= chunk
                         If newLineCount >= outputLength Then
                             Exit While
                         End If
-                        If temp.Length > 0 Then
+                        If chunk.Length > 0 Then
                             timeoutTime = Environment.TickCount
                         End If
                     End While
@@ -515,13 +515,13 @@ Partial Public Class IxtaRelSO
                     ' once y drops below zero.
                     Dim y As Single = LDS2POSUnitConverter.ToLDS2Units(Me, CInt(LDS2POSUnitConverter.FromTopToFromBottom(Me.rotatedY + PageModePrintArea.Y, Me.PageModeArea.Y)))
 
-                    Dim revisideo As String = "0"
+                    Dim reverseVideoCode As String = "0"
                     If Me.reverseVideo Then
-                        revisideo = "2"
+                        reverseVideoCode = "2"
                     End If
 
                     For index As Integer = 0 To addstrings.Length - 1
-                        Me.script.AddText(addstrings(index), x, y, currentFont, scaleX, scaleY, rotation, textJustification, revisideo)
+                        Me.script.AddText(addstrings(index), x, y, currentFont, scaleX, scaleY, rotation, textJustification, reverseVideoCode)
                         y = y - lineSpacing
                         If y < 0 Then
                             Exit For
@@ -634,24 +634,24 @@ Partial Public Class IxtaRelSO
                         End If
                     End If
 
-                    Dim revisideo As String = "0"
+                    Dim reverseVideoCode As String = "0"
                     If Me.reverseVideo Then
-                        revisideo = "2"
+                        reverseVideoCode = "2"
                     End If
 
                     Dim sizeDif As Integer = 0
-                    Dim temp As Single = LDS2POSUnitConverter.ToLDS2Units(Me, Me.RecLineSpacing)
+                    Dim lineSpacing As Single = LDS2POSUnitConverter.ToLDS2Units(Me, Me.RecLineSpacing)
                     If Me.rotation = 0 Then
 
                         For index As Integer = 0 To addstrings.Length - 1
                             If addstrings(index).Length > 0 Then
-                                script.AddText(addstrings(index), x, y, currentFont, scaleX, scaleY, rotation, Me.textJustification, revisideo)
+                                script.AddText(addstrings(index), x, y, currentFont, scaleX, scaleY, rotation, Me.textJustification, reverseVideoCode)
                             End If
                             ' Spacing is added only between entries, so with the leading empty
                             ' entry "A" & vbCrLf & "B" adds two gaps and sizeDif is 2 *
                             ' RecLineSpacing.
                             If index < addstrings.Length - 1 Then
-                                y -= temp
+                                y -= lineSpacing
                                 sizeDif += RecLineSpacing
                             End If
                         Next
@@ -664,10 +664,10 @@ Partial Public Class IxtaRelSO
 
                         For index As Integer = 0 To addstrings.Length - 1
                             If addstrings(index).Length > 0 Then
-                                script.AddText(addstrings(index), x, y, currentFont, scaleX, scaleY, rotation, justification, revisideo)
+                                script.AddText(addstrings(index), x, y, currentFont, scaleX, scaleY, rotation, justification, reverseVideoCode)
                             End If
                             If index < addstrings.Length - 1 Then
-                                x += temp
+                                x += lineSpacing
                             End If
                         Next
 
@@ -676,10 +676,10 @@ Partial Public Class IxtaRelSO
                         sizeDif = RecLineSpacing * (addstrings.Length - 1)
                         For index As Integer = 0 To addstrings.Length - 1
                             If addstrings(index).Length > 0 Then
-                                script.AddText(addstrings(index), x, y, currentFont, scaleX, scaleY, rotation, justification, revisideo)
+                                script.AddText(addstrings(index), x, y, currentFont, scaleX, scaleY, rotation, justification, reverseVideoCode)
                             End If
                             If index < addstrings.Length - 1 Then
-                                y += temp
+                                y += lineSpacing
                             End If
                         Next
 
@@ -688,10 +688,10 @@ Partial Public Class IxtaRelSO
                         sizeDif = RecLineSpacing * maxStringLength / 2
                         For index As Integer = 0 To addstrings.Length - 1
                             If addstrings(index).Length > 0 Then
-                                script.AddText(addstrings(index), x, y, currentFont, scaleX, scaleY, rotation, justification, revisideo)
+                                script.AddText(addstrings(index), x, y, currentFont, scaleX, scaleY, rotation, justification, reverseVideoCode)
                             End If
                             If index < addstrings.Length - 1 Then
-                                x -= temp
+                                x -= lineSpacing
                             End If
                         Next
 

@@ -185,12 +185,12 @@ Partial Public Class IxtaRelSO
                 End If
             ElseIf (data.terminator = "B") Then
                 'Print Bitmap
-                Dim temp As Integer = 1
+                Dim bitmapNumber As Integer = 1
                 ' A non-numeric bitmap number prints nothing.
-                If (Int32.TryParse(data.decimalData, temp)) Then
+                If (Int32.TryParse(data.decimalData, bitmapNumber)) Then
                     ' An unknown number throws KeyNotFoundException, which is reported by the
                     ' Catch below. A name not found in bitmapNames falls back to index 0.
-                    Dim name As String = bitmapNumbers(temp)
+                    Dim name As String = bitmapNumbers(bitmapNumber)
                     Dim newIndex As Integer = 0
                     Dim ii As Integer
                     For ii = 0 To bitmapNames.Count - 1
@@ -200,30 +200,30 @@ Partial Public Class IxtaRelSO
                         End If
                     Next
 
-                    Dim x As Integer = 0
+                    Dim width As Integer = 0
                     If bitmapComments(newIndex).StartsWith("WWA:") Then
                         ' The comment is split on single spaces after "WWA:" is removed, and
-                        ' token 0 is ignored. So "WWA: 40 c d" gives "", "40", "c" and "d": x
-                        ' = 40 in dots, converted to MapMode, with y = -2. Fewer than four
+                        ' token 0 is ignored. So "WWA: 40 c d" gives "", "40", "c" and "d": width
+                        ' = 40 in dots, converted to MapMode, with alignment = -2. Fewer than four
                         ' tokens throws IndexOutOfRange, which the outer Catch reports.
                         Dim commentArray() As String = bitmapComments(newIndex).Replace("WWA:", "").Split(" ")
-                        If Int32.TryParse(commentArray(1), x) Then
-                            Dim y As Integer = -1
+                        If Int32.TryParse(commentArray(1), width) Then
+                            Dim alignment As Integer = -1
                             If commentArray(2) = "c" Then
-                                y = -2
+                                alignment = -2
                             ElseIf commentArray(2) = "r" Then
-                                y = -3
+                                alignment = -3
                             End If
                             If commentArray(3) = "d" Then
-                                x = LDS2POSUnitConverter.POSToPOS(x, Microsoft.PointOfService.MapMode.Dots, MapMode)
+                                width = LDS2POSUnitConverter.POSToPOS(width, Microsoft.PointOfService.MapMode.Dots, MapMode)
                             ElseIf commentArray(3) = "e" Then
-                                x = LDS2POSUnitConverter.POSToPOS(x, Microsoft.PointOfService.MapMode.English, MapMode)
+                                width = LDS2POSUnitConverter.POSToPOS(width, Microsoft.PointOfService.MapMode.English, MapMode)
                             ElseIf commentArray(3) = "m" Then
-                                x = LDS2POSUnitConverter.POSToPOS(x, Microsoft.PointOfService.MapMode.Metric, MapMode)
+                                width = LDS2POSUnitConverter.POSToPOS(width, Microsoft.PointOfService.MapMode.Metric, MapMode)
                             Else
-                                x = LDS2POSUnitConverter.POSToPOS(x, Microsoft.PointOfService.MapMode.Twips, MapMode)
+                                width = LDS2POSUnitConverter.POSToPOS(width, Microsoft.PointOfService.MapMode.Twips, MapMode)
                             End If
-                            PrintBitmap(PageModeStation, bitmapNames(newIndex), x, y)
+                            PrintBitmap(PageModeStation, bitmapNames(newIndex), width, alignment)
                         End If
                     Else
                         PrintBitmap(PageModeStation, bitmapNames(newIndex), -11, -1)
@@ -234,7 +234,7 @@ Partial Public Class IxtaRelSO
             ElseIf (data.terminator = "bL") Then
                 PrintNormal(PrinterStation.Receipt, bottomLogo)
             ElseIf (data.terminator = "R") Then
-                Dim tempString As String = data.dataAfterTerminator
+                Dim values As String = data.dataAfterTerminator
                 ' The data must read s<sym>h<height>w<width>a<alignment>t<textPosition>d<data>
                 ' plus one trailing character, which is dropped. For example
                 ' "s101h50w2a1t2d12345;" gives symbology 101, height 50, width 2, alignment 1,
@@ -242,19 +242,19 @@ Partial Public Class IxtaRelSO
                 ' and the first "h" anywhere in the string. Every field but the data goes
                 ' through Convert.ToInt32, so a missing marker or a non-numeric field throws
                 ' and is reported by the Catch below.
-                Dim sym As String = tempString.Substring(tempString.IndexOf("s") + 1, tempString.IndexOf("h") - tempString.IndexOf("s") - 1)
-                tempString = tempString.Substring(tempString.IndexOf("h"))
-                Dim height As String = tempString.Substring(1, tempString.IndexOf("w") - 1)
-                tempString = tempString.Substring(tempString.IndexOf("w"))
-                Dim width As String = tempString.Substring(1, tempString.IndexOf("a") - 1)
-                tempString = tempString.Substring(tempString.IndexOf("a"))
-                Dim alignment As String = tempString.Substring(1, tempString.IndexOf("t") - 1)
-                tempString = tempString.Substring(tempString.IndexOf("t"))
-                Dim textPosition As String = tempString.Substring(1, tempString.IndexOf("d") - 1)
-                tempString = tempString.Substring(tempString.IndexOf("d"))
-                Dim data_ As String = tempString.Substring(1, tempString.Length - 2)
+                Dim sym As String = values.Substring(values.IndexOf("s") + 1, values.IndexOf("h") - values.IndexOf("s") - 1)
+                values = values.Substring(values.IndexOf("h"))
+                Dim height As String = values.Substring(1, values.IndexOf("w") - 1)
+                values = values.Substring(values.IndexOf("w"))
+                Dim width As String = values.Substring(1, values.IndexOf("a") - 1)
+                values = values.Substring(values.IndexOf("a"))
+                Dim alignment As String = values.Substring(1, values.IndexOf("t") - 1)
+                values = values.Substring(values.IndexOf("t"))
+                Dim textPosition As String = values.Substring(1, values.IndexOf("d") - 1)
+                values = values.Substring(values.IndexOf("d"))
+                Dim barCodeData As String = values.Substring(1, values.Length - 2)
 
-                PrintBarCode(PrinterStation.Receipt, data_, Convert.ToInt32(sym), Convert.ToInt32(height), Convert.ToInt32(width), Convert.ToInt32(alignment), Convert.ToInt32(textPosition))
+                PrintBarCode(PrinterStation.Receipt, barCodeData, Convert.ToInt32(sym), Convert.ToInt32(height), Convert.ToInt32(width), Convert.ToInt32(alignment), Convert.ToInt32(textPosition))
 
             End If
         Catch ex As Exception
@@ -340,13 +340,13 @@ Partial Public Class IxtaRelSO
     ''' <remarks></remarks>
     Private Sub clearTemporaryImages()
         writer.WriteOther(getTimeNowString() & ": clearTemporaryImages" & Environment.NewLine)
-        ' Temporary images are named temp0 up to temp(tempNum - 1). tempNum is reset only
-        ' after every delete has run, so a throw partway through leaves the count unchanged.
-        For ii As Integer = 0 To tempNum - 1
+        ' Temporary images are named temp0 up to temp(temporaryImageCount - 1). The count is
+        ' reset only after every delete has run, so a throw partway through leaves it unchanged.
+        For ii As Integer = 0 To temporaryImageCount - 1
             writer.WriteOther(getTimeNowString() & ": clearTemporaryImages: ^D342)temp" & ii.ToString() & Environment.NewLine)
             DirectIO(0, 1, "^D342)temp" & ii.ToString())
         Next
-        tempNum = 0
+        temporaryImageCount = 0
     End Sub
 
     ''' <summary>
@@ -565,32 +565,32 @@ Partial Public Class IxtaRelSO
         End Try
 
 
-        Dim preCombine As String = ""
+        Dim filesValue As String = ""
         Dim ii As Integer
         For ii = 0 To FontTypefaceList.Length - 1
-            preCombine += FontTypefaceList(ii)
+            filesValue += FontTypefaceList(ii)
             If ii < FontTypefaceList.Length - 1 Then
-                preCombine += ","
+                filesValue += ","
             End If
         Next
-        preCombine += "::"
+        filesValue += "::"
         For ii = 0 To bitmapNames.Count - 1
-            preCombine += bitmapNames(ii)
+            filesValue += bitmapNames(ii)
             If ii < bitmapNames.Count - 1 Then
-                preCombine += ","
+                filesValue += ","
             End If
         Next
-        preCombine += "::"
+        filesValue += "::"
         For ii = 0 To bitmapComments.Count - 1
-            preCombine += bitmapComments(ii)
+            filesValue += bitmapComments(ii)
             If ii < bitmapComments.Count - 1 Then
-                preCombine += ","
+                filesValue += ","
             End If
         Next
 
         ' The layout is fonts::bitmaps::comments, each section comma-joined. For example
         ' "@bold_12,@normal_12::logo::WWA: 40 c d". Empty lists give "::::".
-        My.Computer.Registry.SetValue("HKEY_CURRENT_USER\TelviVel\" + DevicePath & "\" & serialNum, "Files", preCombine)
+        My.Computer.Registry.SetValue("HKEY_CURRENT_USER\TelviVel\" + DevicePath & "\" & serialNum, "Files", filesValue)
         My.Computer.Registry.SetValue("HKEY_CURRENT_USER\TelviVel\" + DevicePath & "\" & serialNum, "D200", D200)
         setConfigurationPropertiesFromD200(D200)
     End Sub
@@ -614,10 +614,10 @@ Partial Public Class IxtaRelSO
         If (result.Length > 4) Then
             ' "::" becomes ChrW(31) so that a single-character split can separate the three
             ' sections. A value without two "::" makes the indexing below throw.
-            Dim tempArray() As String = result.Replace("::", ChrW(31)).Split(ChrW(31))
-            Dim rawFontTypeFaceArray() As String = tempArray(0).Split(",".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
+            Dim sections() As String = result.Replace("::", ChrW(31)).Split(ChrW(31))
+            Dim rawFontTypeFaceArray() As String = sections(0).Split(",".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
             Properties.FontTypefaceList = rawFontTypeFaceArray
-            Dim rawGraphicFiles() As String = tempArray(1).Split(",".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
+            Dim rawGraphicFiles() As String = sections(1).Split(",".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
             Dim ii As Integer
             For ii = 0 To rawGraphicFiles.Length - 1
                 ' This appends and does not clear, so bitmapNames and bitmapComments must
@@ -625,7 +625,7 @@ Partial Public Class IxtaRelSO
                 bitmapNames.Add(rawGraphicFiles(ii))
             Next
             ' Empty comments are kept, so each name takes the comment at its own index.
-            Dim rawComments() As String = tempArray(2).Split(",".ToCharArray())
+            Dim rawComments() As String = sections(2).Split(",".ToCharArray())
             For ii = 0 To rawGraphicFiles.Length - 1
                 bitmapComments.Add(rawComments(ii))
             Next

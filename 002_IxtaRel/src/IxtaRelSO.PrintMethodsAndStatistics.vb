@@ -54,11 +54,11 @@ Partial Public Class IxtaRelSO
 
                     ' Alignment -2 selects "12" and -3 selects "13"; anything else, including -1
                     ' (left), uses "11".
-                    Dim cmd As String = "11"
+                    Dim justification As String = "11"
                     If alignment = -2 Then
-                        cmd = "12"
+                        justification = "12"
                     ElseIf alignment = -3 Then
-                        cmd = "13"
+                        justification = "13"
                     End If
 
                     Dim x As Single = 0.0
@@ -72,7 +72,7 @@ Partial Public Class IxtaRelSO
                         y = LDS2POSUnitConverter.ToLDS2UnitsFrom(Me, TransactionPagePosition, MapMode.Dots)
                         ' Transaction mode always uses "11". Centre and right alignment are
                         ' applied through x further down instead.
-                        cmd = "11"
+                        justification = "11"
                     End If
                     Dim multiplier As Integer = 1
 
@@ -165,7 +165,7 @@ Partial Public Class IxtaRelSO
                         End If
 
                     End If
-                    script.AddBitmap(x, y, fileName, multiplier * scaleX, multiplier * scaleY, immedRot, cmd)
+                    script.AddBitmap(x, y, fileName, multiplier * scaleX, multiplier * scaleY, immedRot, justification)
                     If inTransactionMode Then
                         TransactionPageSize = New Drawing.Rectangle(TransactionPageSize.X, TransactionPageSize.Y, TransactionPageSize.Width, TransactionPageSize.Height + height)
                     End If
@@ -199,38 +199,38 @@ Partial Public Class IxtaRelSO
         ' The pause timeout applies during the upload and the nested print, and the usual value is
         ' restored at the end.
         inLineTransactionTimeout = pauseInLineTransactionTimeout
-        Dim da() As Byte
-        da = ImageToByte(data)
+        Dim imageBytes() As Byte
+        imageBytes = ImageToByte(data)
 
-        Dim a As String = "n"
+        Dim alignmentLetter As String = "n"
         If alignment = -1 Then
-            a = "l"
+            alignmentLetter = "l"
         ElseIf alignment = -2 Then
-            a = "c"
+            alignmentLetter = "c"
         ElseIf alignment = -3 Then
-            a = "r"
+            alignmentLetter = "r"
         End If
 
         Dim imageName As String
-        imageName = "temp" + tempNum.ToString
+        imageName = "temp" + temporaryImageCount.ToString
 
-        Dim u As String = "d"
+        Dim unitLetter As String = "d"
         If MapMode = MapMode.English Then
-            u = "e"
+            unitLetter = "e"
         ElseIf MapMode = MapMode.Metric Then
-            u = "m"
+            unitLetter = "m"
         ElseIf MapMode = MapMode.Twips Then
-            u = "t"
+            unitLetter = "t"
         End If
 
         ' This header gives the name, the byte count and the WWA comment. It must be sent before
         ' the raw bytes, and its count must equal their length.
-        Dim d20 As String = "^D340)" + imageName + "," + da.Length.ToString + ",WWA:" + data.Width.ToString() + " " + width.ToString() + " " + a + " " + u + " " + data.Height.ToString()
-        DirectIO(0, 1, d20)
-        DirectIO(0, 1, da)
+        Dim uploadHeader As String = "^D340)" + imageName + "," + imageBytes.Length.ToString + ",WWA:" + data.Width.ToString() + " " + width.ToString() + " " + alignmentLetter + " " + unitLetter + " " + data.Height.ToString()
+        DirectIO(0, 1, uploadHeader)
+        DirectIO(0, 1, imageBytes)
         PrintBitmap(station, imageName, width, alignment)
-        ' tempNum advances only after printing, so the next upload gets a fresh name.
-        tempNum += 1
+        ' temporaryImageCount advances only after printing, so the next upload gets a fresh name.
+        temporaryImageCount += 1
 
         timeOfLastInLine = System.Environment.TickCount
         inLineTransactionTimeout = usualInLineTransactionTimeout
@@ -250,10 +250,10 @@ Partial Public Class IxtaRelSO
             Dim immediatePrintingScript As New LDS2Script(getCutterParameterFromConfiguration(), getPresenterD575ModeParameterFromConfiguration(), _
                                                           getPrefeedSpeedFromConfiguration(), getPresentSpeedFromConfiguration(), getRetractSpeedFromConfiguration(), _
                                                           getPresentDistanceFromConfiguration(), getLoopLengthFromConfiguration(), getTakeLabelTimeoutFromConfiguration())
-            Dim Da As String()
+            Dim lines As String()
             ' CR and LF are split on separately with RemoveEmptyEntries, so blank lines are
             ' dropped and a CRLF pair yields no empty entry.
-            Da = data.Split(System.Environment.NewLine.ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
+            lines = data.Split(System.Environment.NewLine.ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
 
             Dim lineHeight As Single
             lineHeight = LDS2POSUnitConverter.ToLDS2Units(Me, RecLineSpacing)
@@ -262,9 +262,9 @@ Partial Public Class IxtaRelSO
             Dim y As Single
             ' The first line goes at the top because y starts at spacing times line count and
             ' steps down. Example: 3 lines at 0.5 spacing give y = 1.5, 1.0 and 0.5.
-            y = lineHeight * Da.Length
-            For i = 0 To Da.Length - 1
-                immediatePrintingScript.AddFN("^F" + i.ToString() + ")" + x.ToString() + "," + y.ToString() + ",@normal_12,,,,," + immediateRotation.ToString() + Environment.NewLine + "^T" + i.ToString() + ")" + Da(i) + Environment.NewLine)
+            y = lineHeight * lines.Length
+            For i = 0 To lines.Length - 1
+                immediatePrintingScript.AddFN("^F" + i.ToString() + ")" + x.ToString() + "," + y.ToString() + ",@normal_12,,,,," + immediateRotation.ToString() + Environment.NewLine + "^T" + i.ToString() + ")" + lines(i) + Environment.NewLine)
                 y -= lineHeight
                 If y < 0 Then
                     Exit For
@@ -439,34 +439,34 @@ Partial Public Class IxtaRelSO
             Else
                 Throw New PosControlException("fileName was not found.", ErrorCode.NoExist)
             End If
-            Dim da() As Byte
-            da = ImageToByte(bmp)
+            Dim imageBytes() As Byte
+            imageBytes = ImageToByte(bmp)
 
 
-            Dim a As String = "n"
+            Dim alignmentLetter As String = "n"
             If alignment = -1 Then
-                a = "l"
+                alignmentLetter = "l"
             ElseIf alignment = -2 Then
-                a = "c"
+                alignmentLetter = "c"
             ElseIf alignment = -3 Then
-                a = "r"
+                alignmentLetter = "r"
             End If
 
 
-            Dim u As String = "WWA:"
-            Dim m As String = "d"
+            Dim comment As String = "WWA:"
+            Dim unitLetter As String = "d"
             If MapMode = MapMode.English Then
-                m = "e"
+                unitLetter = "e"
             ElseIf MapMode = MapMode.Metric Then
-                m = "m"
+                unitLetter = "m"
             ElseIf MapMode = MapMode.Twips Then
-                m = "t"
+                unitLetter = "t"
             End If
             ' -11 is replaced by the pixel width before it is written into the comment.
             If width = -11 Then
                 width = bmp.Width
             End If
-            u = u + bmp.Width.ToString() + " " + width.ToString() + " " + a + " " + m + " " + bmp.Height().ToString()
+            comment = comment + bmp.Width.ToString() + " " + width.ToString() + " " + alignmentLetter + " " + unitLetter + " " + bmp.Height().ToString()
             bmp.Dispose()
 
 
@@ -479,9 +479,9 @@ Partial Public Class IxtaRelSO
             If imageName.Length > 6 Then
                 imageName = imageName.Substring(0, 6)
             End If
-            DirectIO(0, 1, "^D340)" + imageName + "," + da.Length.ToString() + "," + u)
+            DirectIO(0, 1, "^D340)" + imageName + "," + imageBytes.Length.ToString() + "," + comment)
 
-            DirectIO(0, 1, da)
+            DirectIO(0, 1, imageBytes)
             ' The number is mapped only after both writes succeed. On failure any earlier mapping
             ' is kept.
             bitmapNumbers(bitmapNumber) = imageName

@@ -425,11 +425,11 @@ Partial Public Class IxtaRelSO
             End Try
         End Try
         Try
-            Dim lbdetPrefix As Integer = 0
-            ' A non-numeric detection field leaves lbdetPrefix at 0, so "0" is converted rather
+            Dim detectionNumber As Integer = 0
+            ' A non-numeric detection field leaves detectionNumber at 0, so "0" is converted rather
             ' than the default being used. Only an exception falls back to detDefault.
-            Integer.TryParse(D200Params(5), lbdetPrefix)
-            SetConfigurationProperty("detectionMethod", detectionNumberToProperty(lbdetPrefix.ToString))
+            Integer.TryParse(D200Params(5), detectionNumber)
+            SetConfigurationProperty("detectionMethod", detectionNumberToProperty(detectionNumber.ToString))
         Catch ex As Exception
             Try
                 SetConfigurationProperty("detectionMethod", detDefault)

@@ -88,19 +88,19 @@ Partial Public Class IxtaRelSO
                 End Try
                 Try
                     'update distance covered for transaction printing
-                    Dim fnVariable As String = ""
-                    Dim use200 = False
-                    Dim D740list As List(Of String) = Me.script.GetDNlist()
+                    Dim d200Command As String = ""
+                    Dim cutterEnabled = False
+                    Dim dnList As List(Of String) = Me.script.GetDNlist()
                     Dim i As Integer = 0
-                    While i <= D740list.Count - 1
-                        If D740list(i).StartsWith("^D200)") = True Then
-                            fnVariable = D740list(i)
-                        ElseIf D740list(i).StartsWith("^D740)") = True Then
-                            Dim d740Value As String = D740list(i).Split(")")(1)
+                    While i <= dnList.Count - 1
+                        If dnList(i).StartsWith("^D200)") = True Then
+                            d200Command = dnList(i)
+                        ElseIf dnList(i).StartsWith("^D740)") = True Then
+                            Dim d740Value As String = dnList(i).Split(")")(1)
                             If d740Value.Contains("0") Then
-                                use200 = False
+                                cutterEnabled = False
                             Else
-                                use200 = True
+                                cutterEnabled = True
                             End If
                         End If
                         i = i + 1
@@ -302,29 +302,29 @@ Partial Public Class IxtaRelSO
                         ' letter, and 3 the unit: d dots, e English, m metric, anything else
                         ' twips.
                         If Me.bitmapComments(bIndex).StartsWith("WWA:") Then 'allow a scripter to print a bitmap to width (i.e. resample)
-                            Dim normalBarcodeContents As String = Me.bitmapComments(bIndex).Replace("WWA:", "")
-                            Dim BarcodeParameters() As String = normalBarcodeContents.Split(" ")
+                            Dim bitmapComment As String = Me.bitmapComments(bIndex).Replace("WWA:", "")
+                            Dim bitmapParameters() As String = bitmapComment.Split(" ")
                             Dim desiredWidth As Integer
-                            If Integer.TryParse(BarcodeParameters(1), desiredWidth) Then
-                                Dim desiredHeight As Integer = -1
-                                'set desired height to center
-                                If BarcodeParameters(2) = "c" Then
-                                    desiredHeight = -2
-                                ElseIf BarcodeParameters(2) = "r" Then
-                                    'set desired height to right
-                                    desiredHeight = -3
+                            If Integer.TryParse(bitmapParameters(1), desiredWidth) Then
+                                Dim desiredAlignment As Integer = -1
+                                'set the alignment to center
+                                If bitmapParameters(2) = "c" Then
+                                    desiredAlignment = -2
+                                ElseIf bitmapParameters(2) = "r" Then
+                                    'set the alignment to right
+                                    desiredAlignment = -3
                                 End If
                                 'sets the desired width to the proper factor
-                                If BarcodeParameters(3) = "d" Then
+                                If bitmapParameters(3) = "d" Then
                                     desiredWidth = LDS2POSUnitConverter.POSToPOS(desiredWidth, Microsoft.PointOfService.MapMode.Dots, Me.MapMode)
-                                ElseIf BarcodeParameters(3) = "e" Then
+                                ElseIf bitmapParameters(3) = "e" Then
                                     desiredWidth = LDS2POSUnitConverter.POSToPOS(desiredWidth, Microsoft.PointOfService.MapMode.English, Me.MapMode)
-                                ElseIf BarcodeParameters(3) = "m" Then
+                                ElseIf bitmapParameters(3) = "m" Then
                                     desiredWidth = LDS2POSUnitConverter.POSToPOS(desiredWidth, Microsoft.PointOfService.MapMode.Metric, Me.MapMode)
                                 Else
                                     desiredWidth = LDS2POSUnitConverter.POSToPOS(desiredWidth, Microsoft.PointOfService.MapMode.Twips, Me.MapMode)
                                 End If
-                                Me.PrintBitmap(Me.PageModeStation, Me.bitmapNames(bIndex), desiredWidth, desiredHeight)
+                                Me.PrintBitmap(Me.PageModeStation, Me.bitmapNames(bIndex), desiredWidth, desiredAlignment)
                             End If
                         Else
                             Me.PrintBitmap(Me.PageModeStation, Me.bitmapNames(bIndex), -11, -1)

@@ -464,7 +464,7 @@ Partial Public Class IxtaRelSO
     Private includeBarCodesInRotation As Boolean = True
     Private includeBitmapsInRotation As Boolean = True
     Private textJustification As String = "11" 'set to left bottom by default
-    Private tempNum As Integer = 0
+    Private temporaryImageCount As Integer = 0
     Private pageSizeY As Integer = 0
     Private pageSizeX As Integer = 0
     Private inPageMode As Boolean = False
@@ -669,29 +669,29 @@ Partial Public Class IxtaRelSO
     ''' </summary>
     Public Overrides Function CheckHealth(ByVal level As HealthCheckLevel) As String
         Writer.WriteOther(getTimeNowString() & ": CheckHealth" & System.Environment.NewLine)
-        Dim waiting As Integer
+        Dim attempts As Integer
         Dim returnStatus As String = "No Communication with Printer"
-        Dim urgent As String
+        Dim statusCommand As String
         If firmwareUpdateInProgress = True Then
             returnStatus = ("Firmware Update in Progress, " + secondsUntilTimeout.ToString + " Seconds Until Timeout")
         Else
             If (level = HealthCheckLevel.Internal) Then
-                urgent = "^E"
+                statusCommand = "^E"
             ElseIf (level = HealthCheckLevel.External) Then
-                urgent = "^D960)2"
+                statusCommand = "^D960)2"
             Else
-                urgent = "^E"
+                statusCommand = "^E"
             End If
-            waiting = 0
-            Dim update As String = ""
+            attempts = 0
+            Dim reply As String = ""
             ' Tries DirectIO up to three times and stops at the first non-empty reply.
-            While (waiting < 3 AndAlso update.Length < 1)
-                update = DirectIO(0, 2, "10:" + urgent).Object.ToString()
-                waiting += 1
+            While (attempts < 3 AndAlso reply.Length < 1)
+                reply = DirectIO(0, 2, "10:" + statusCommand).Object.ToString()
+                attempts += 1
             End While
 
-            If update.Length > 0 Then
-                returnStatus = update
+            If reply.Length > 0 Then
+                returnStatus = reply
             End If
             ' Any level other than Internal or External is read as bit flags: 4 input 1, 8 input
             ' 2, 16 stock, 32 presenter, 64 cutter. The "No Communication" text is cleared here,
@@ -701,14 +701,14 @@ Partial Public Class IxtaRelSO
                 If ((CInt(level) And 4) > 0) Then
                     ' Input 1 also counts as active when the reply mentions input 2, AP READY or
                     ' PRINT.
-                    If update.Contains("INPUT 1") OrElse update.Contains("INPUT 2") OrElse update.Contains("AP READY") OrElse update.Contains("PRINT") Then
+                    If reply.Contains("INPUT 1") OrElse reply.Contains("INPUT 2") OrElse reply.Contains("AP READY") OrElse reply.Contains("PRINT") Then
                         returnStatus += "INPUT 1: ACTIVE" + System.Environment.NewLine
                     Else
                         returnStatus += "INPUT 1: INACTIVE" + System.Environment.NewLine
                     End If
                 End If
                 If ((CInt(level) And 8) > 0) Then
-                    If update.Contains("INPUT 2") OrElse update.Contains("AP READY") OrElse update.Contains("PRINT") Then
+                    If reply.Contains("INPUT 2") OrElse reply.Contains("AP READY") OrElse reply.Contains("PRINT") Then
                         returnStatus += "INPUT 2: ACTIVE" + System.Environment.NewLine
                     Else
                         returnStatus += "INPUT 2: INACTIVE" + System.Environment.NewLine
@@ -716,29 +716,29 @@ Partial Public Class IxtaRelSO
                 End If
                 If ((CInt(level) And 16) > 0) Then
                     ' The first match wins: jammed, then out, then low.
-                    If update.Contains("STOCK JAMMED") Then
+                    If reply.Contains("STOCK JAMMED") Then
                         returnStatus += "STOCK: JAMMED" + System.Environment.NewLine
-                    ElseIf update.Contains("STOCK OUT") Then
+                    ElseIf reply.Contains("STOCK OUT") Then
                         returnStatus += "STOCK: OUT" + System.Environment.NewLine
-                    ElseIf update.Contains("LOW STOCK") Then
+                    ElseIf reply.Contains("LOW STOCK") Then
                         returnStatus += "STOCK: LOW" + System.Environment.NewLine
                     Else
                         returnStatus += "STOCK: READY" + System.Environment.NewLine
                     End If
                 End If
                 If ((CInt(level) And 32) > 0) Then
-                    If update.Contains("PRESENTER ERROR") Then
+                    If reply.Contains("PRESENTER ERROR") Then
                         returnStatus += "PRESENTER: ERROR" + System.Environment.NewLine
                     Else
                         returnStatus += "PRESENTER: READY" + System.Environment.NewLine
                     End If
                 End If
                 If ((CInt(level) And 64) > 0) Then
-                    If update.Contains("CUTTER ERROR") Then
+                    If reply.Contains("CUTTER ERROR") Then
                         returnStatus += "CUTTER: ERROR" + System.Environment.NewLine
-                    ElseIf update.Contains("CUTTER JAMMED") Then
+                    ElseIf reply.Contains("CUTTER JAMMED") Then
                         returnStatus += "CUTTER: JAMMED" + System.Environment.NewLine
-                    ElseIf update.Contains("CUTTER INOPERATIVE") Then
+                    ElseIf reply.Contains("CUTTER INOPERATIVE") Then
                         returnStatus += "CUTTER: INOPERATIVE" + System.Environment.NewLine
                     Else
                         returnStatus += "CUTTER: READY" + System.Environment.NewLine

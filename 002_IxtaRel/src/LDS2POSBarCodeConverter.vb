@@ -5,7 +5,7 @@ Public Module LDS2POSBarCodeConverter
     ''' Masks the low nine bits, which hold the symbology type; the bits above carry the PDF417 and
     ''' Data Matrix parameters read below.
     ''' </summary>
-    Dim last9Bits1 As Integer = 511
+    Dim symbologyTypeMask As Integer = 511
 
     'Like it says, adds leading zeros to context c values
     'so the number of characters is an even number.
@@ -53,12 +53,12 @@ Public Module LDS2POSBarCodeConverter
         ' Dots per data character: 11, or 5.5 in subset C where two digits share one symbol. Each
         ' brace code adds 11. Example: "{C1234" gives 11 + 22 + 24 = 57.
         Dim numberOfDots As Single = 11 's for B, A, D
-        Dim CSpace As Single = 0
+        Dim totalDots As Single = 0
         Dim i As Integer = 0
-        Dim found123 As Boolean = False
+        Dim foundBrace As Boolean = False
 
         While i < POSData.Length
-            If found123 Then
+            If foundBrace Then
                 'Depending on subset, space for a c is 5.5  Else 11 for b, a, d, ect.
                 If POSData(i) = "C"c Then
                     numberOfDots = 5.5
@@ -66,22 +66,22 @@ Public Module LDS2POSBarCodeConverter
                     numberOfDots = 11
                 End If
                 'A normal character
-                found123 = False
+                foundBrace = False
                 i += 1
-                CSpace += 11 'LDS2 normal characters are 11 dots
+                totalDots += 11 'LDS2 normal characters are 11 dots
             Else
                 If POSData(i) = "{"c Then
-                    found123 = True
+                    foundBrace = True
                     i += 1
                 Else
-                    CSpace += numberOfDots
+                    totalDots += numberOfDots
                     i += 1
                 End If
             End If
         End While
-        CSpace += 24 'Start, stop, check char
+        totalDots += 24 'Start, stop, check char
         ' Narrowing to Integer rounds half to even, so 51.5 becomes 52.
-        Return CSpace
+        Return totalDots
 
     End Function
 
@@ -253,11 +253,11 @@ Public Module LDS2POSBarCodeConverter
         Return data
     End Function
     Public Function IsDataMatrix(ByVal symbology As BarCodeSymbology) As Boolean
-        Return (symbology And last9Bits1) = 203
+        Return (symbology And symbologyTypeMask) = 203
     End Function
 
     Public Function IsPDF417(ByVal symbology As BarCodeSymbology) As Boolean
-        Return (symbology And last9Bits1) = 201
+        Return (symbology And symbologyTypeMask) = 201
     End Function
 
 End Module

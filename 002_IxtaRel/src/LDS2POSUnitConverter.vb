@@ -7,12 +7,12 @@ Public Module LDS2POSUnitConverter
     Public dpi As Single
 
     'Depends on LDS2 Units!
-    Public Function ToLDS2UnitsFrom(ByVal _printer As IxtaRelSO, ByVal POSMeasurement As Integer, ByVal fromMapMpde As Microsoft.PointOfService.MapMode) As Single
+    Public Function ToLDS2UnitsFrom(ByVal _printer As IxtaRelSO, ByVal POSMeasurement As Integer, ByVal fromMapMode As Microsoft.PointOfService.MapMode) As Single
         ' Any lds2Units other than Inches is treated as millimetres.
         If _printer.lds2Units = LDS2Measurement.Inches Then
-            Return LDS2POSUnitConverter.ToInchesFrom(POSMeasurement, fromMapMpde)
+            Return LDS2POSUnitConverter.ToInchesFrom(POSMeasurement, fromMapMode)
         Else
-            Return LDS2POSUnitConverter.ToMillimetersFrom(POSMeasurement, fromMapMpde)
+            Return LDS2POSUnitConverter.ToMillimetersFrom(POSMeasurement, fromMapMode)
         End If
     End Function
 
@@ -71,16 +71,16 @@ Public Module LDS2POSUnitConverter
     End Function
 
     'This will convert the units.
-    Public Function ToPOSUnitsFrom(ByVal _printer As IxtaRelSO, ByVal LDS2Measurement As Single, ByVal fromMapMpde As LDS2Measurement) As Integer
-        ' The result is in the printer's MapMode; the input is taken to be in fromMapMpde.
+    Public Function ToPOSUnitsFrom(ByVal _printer As IxtaRelSO, ByVal LDS2Measurement As Single, ByVal fromMapMode As LDS2Measurement) As Integer
+        ' The result is in the printer's MapMode; the input is taken to be in fromMapMode.
         If _printer.MapMode = Microsoft.PointOfService.MapMode.Dots Then
-            Return LDS2POSUnitConverter.ToDotsFrom(LDS2Measurement, fromMapMpde)
+            Return LDS2POSUnitConverter.ToDotsFrom(LDS2Measurement, fromMapMode)
         ElseIf _printer.MapMode = Microsoft.PointOfService.MapMode.English Then
-            Return LDS2POSUnitConverter.ToPOSEnglishFrom(LDS2Measurement, fromMapMpde)
+            Return LDS2POSUnitConverter.ToPOSEnglishFrom(LDS2Measurement, fromMapMode)
         ElseIf _printer.MapMode = Microsoft.PointOfService.MapMode.Metric Then
-            Return LDS2POSUnitConverter.ToPOSMetricFrom(LDS2Measurement, fromMapMpde)
+            Return LDS2POSUnitConverter.ToPOSMetricFrom(LDS2Measurement, fromMapMode)
         ElseIf _printer.MapMode = Microsoft.PointOfService.MapMode.Twips Then
-            Return LDS2POSUnitConverter.ToTWIPSFrom(LDS2Measurement, fromMapMpde)
+            Return LDS2POSUnitConverter.ToTWIPSFrom(LDS2Measurement, fromMapMode)
         Else
             Return -1
         End If
@@ -124,7 +124,7 @@ Public Module LDS2POSUnitConverter
     End Function
 
 
-    Public Function ToPOSEnlgish(ByVal _printer As IxtaRelSO, ByVal LDS2Measurement As Single) As Integer
+    Public Function ToPOSEnglish(ByVal _printer As IxtaRelSO, ByVal LDS2Measurement As Single) As Integer
         Return ToPOSEnglishFrom(LDS2Measurement, _printer.lds2Units)
     End Function
 
@@ -257,8 +257,8 @@ Public Module LDS2POSUnitConverter
         ' seven significant digits.
         Return CType((POSMeasurement * LDS2POSUnitConverter.dpi / 1000), Integer)
     End Function
-    Public Function POSEnglishToPOSMetric(ByVal POSMeasruement As Integer) As Integer
-        Return CType(POSMeasruement * 2540 / 1000, Integer)
+    Public Function POSEnglishToPOSMetric(ByVal POSMeasurement As Integer) As Integer
+        Return CType(POSMeasurement * 2540 / 1000, Integer)
     End Function
     Public Function POSEnglishToTWIPS(ByVal POSMeasurement As Integer) As Integer
         Return CType(POSMeasurement * 1440 / 1000, Integer)
@@ -277,8 +277,8 @@ Public Module LDS2POSUnitConverter
     Public Function TWIPSToDots(ByVal POSMeasurement As Integer) As Integer
         Return CType(POSMeasurement * LDS2POSUnitConverter.dpi / 1440, Integer)
     End Function
-    Public Function TWIPSToPOSEnglish(ByVal POSMeasruement As Integer) As Integer
-        Return CType(POSMeasruement * 1000 / 1440, Integer)
+    Public Function TWIPSToPOSEnglish(ByVal POSMeasurement As Integer) As Integer
+        Return CType(POSMeasurement * 1000 / 1440, Integer)
     End Function
     Public Function TWIPSToPOSMetric(ByVal POSMeasurement As Integer) As Integer
         ' Example: 9 Twips is 9 * 2540 / 1440 = 15.875, returned as 16.

@@ -59,18 +59,18 @@ Public Class LDS2Script
     ''' RemoveDN("^D300").
     ''' </summary>
     Public Function GetFullScript() As String
-        Dim temp As String = A
+        Dim fullScript As String = A
 
         For x = 0 To DNList.Count - 1
-            temp += DNList(x)
+            fullScript += DNList(x)
         Next
         For x = 0 To FNList.Count - 1
-            temp += FNList(x)
+            fullScript += FNList(x)
         Next
-        temp += D300
-        temp += Z
+        fullScript += D300
+        fullScript += Z
 
-        Return temp
+        Return fullScript
 
     End Function
     ''' <summary>
@@ -103,8 +103,8 @@ Public Class LDS2Script
             y < LDS2POSUnitConverter.ToLDS2Units(printer, printer.PageModeArea.Y)) Then
 
             ' Lines always use id 1 and never take an id from getSafeN.
-            Dim arrowText As String = "^F1)" & x.ToString(CultureInfo.InvariantCulture) & "," & y.ToString(CultureInfo.InvariantCulture) & ",@line," & width.ToString(CultureInfo.InvariantCulture) & "," & height.ToString(CultureInfo.InvariantCulture) & Environment.NewLine
-            FNList.Add(arrowText)
+            Dim lineText As String = "^F1)" & x.ToString(CultureInfo.InvariantCulture) & "," & y.ToString(CultureInfo.InvariantCulture) & ",@line," & width.ToString(CultureInfo.InvariantCulture) & "," & height.ToString(CultureInfo.InvariantCulture) & Environment.NewLine
+            FNList.Add(lineText)
         End If
 
     End Sub
