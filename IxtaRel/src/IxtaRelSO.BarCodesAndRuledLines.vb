@@ -411,7 +411,7 @@ Partial Public Class IxtaRelSO
             widthoflength2 = width * 2
         End If
 
-        Dim ygrafwidth1 As Single = width * 4, xgrafwidth1 As Single = 0
+        Dim stepX As Single = width * 4, stepY As Single = 0
         Dim xline As Single = Len, yline As Single = widthLDS2
         Dim xwidth1 As Single = width1, ywidth1 As Single = 0
 
@@ -421,8 +421,8 @@ Partial Public Class IxtaRelSO
             widthlength2 = widthoflength2
             widthoflength1 = widthLDS2
             widthoflength2 = widthLDS2
-            ygrafwidth1 = 0
-            xgrafwidth1 = width * 4
+            stepX = 0
+            stepY = width * 4
             xline = widthLDS2
             yline = Len
             xwidth1 = 0 : ywidth1 = width1
@@ -460,7 +460,7 @@ Partial Public Class IxtaRelSO
             temp = width1Y : width1Y = width2Y : width2Y = temp
             tempX = nextX : tempY = nextY : nextX = xwidth1 : nextY = ywidth1 : xwidth1 = tempX : ywidth1 = tempY
 
-            x += ygrafwidth1 : y += xgrafwidth1
+            x += stepX : y += stepY
         Next
 
         Return yline

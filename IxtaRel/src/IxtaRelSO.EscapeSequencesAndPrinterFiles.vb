@@ -287,7 +287,7 @@ Partial Public Class IxtaRelSO
         Dim resultArray() As String = result.Split(">")
 
         'add bitmapped fonts to FontTypefaceList
-        Dim fFontList As New List(Of String)
+        Dim fontList As New List(Of String)
         bitmapNames = New List(Of String)
         bitmapComments = New List(Of String)
         Dim ii As Integer
@@ -298,7 +298,7 @@ Partial Public Class IxtaRelSO
                     ' fields throws and is skipped.
                     Dim innerArray() As String = resultArray(ii).Split(",")
                     If innerArray(2).Contains("bitmapped font") Then
-                        fFontList.Add(resultArray(ii).Split("<")(0))
+                        fontList.Add(resultArray(ii).Split("<")(0))
                     ElseIf innerArray(2).Contains("graphic") Then
                         ' A name and its comment are added together, keeping the two lists
                         ' index-aligned for the "B" handler.
@@ -312,7 +312,7 @@ Partial Public Class IxtaRelSO
         Next
         ' This replaces the whole list. If no bitmapped fonts are reported it becomes empty,
         ' and later typeface lookups by index then fail.
-        Properties.FontTypefaceList = fFontList.ToArray()
+        Properties.FontTypefaceList = fontList.ToArray()
 
         updateFilesInRegistry()
 

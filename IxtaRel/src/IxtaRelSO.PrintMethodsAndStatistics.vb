@@ -564,34 +564,34 @@ Partial Public Class IxtaRelSO
         For i = 0 To lines.Length - 1
             If lines(i).Contains("Model number") Then
                 'This is the modelname
-                Dim b() As String
+                Dim words() As String
                 ' On each recognised line the value is the last whitespace-separated token.
-                b = lines(i).Split(" ".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
+                words = lines(i).Split(" ".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
                 Dim modelname As String
-                modelname = b(b.Length - 1)
+                modelname = words(words.Length - 1)
                 Me.SetStatisticValue("ModelName", modelname)
             ElseIf lines(i).Contains("Serial number") And Not lines(i).Contains("CPU") Then
                 ' This is the serial number
-                Dim a() As String
-                a = lines(i).Split(" ".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
+                Dim words() As String
+                words = lines(i).Split(" ".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
                 Dim serialnumber As String
-                serialnumber = a(a.Length - 1)
+                serialnumber = words(words.Length - 1)
                 serialNum = serialnumber
                 Me.SetStatisticValue("SerialNumber", serialnumber)
             ElseIf lines(i).Contains("Revision") Then
                 ' This is the Firmware Revision
-                Dim a() As String
-                a = lines(i).Split(" ".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
+                Dim words() As String
+                words = lines(i).Split(" ".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
                 Dim revision As String
-                revision = a(a.Length - 1)
+                revision = words(words.Length - 1)
                 Me.SetStatisticValue("FirmwareRevision", revision)
             ElseIf lines(i).Contains("Power on time") Then
-                Dim a() As String
-                a = lines(i).Split(" ".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
+                Dim words() As String
+                words = lines(i).Split(" ".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
                 Dim hours As String
                 ' The value is divided by 60 to give hours. Convert.ToInt32 rounds half to even,
                 ' so 1234 gives 20.57, stored as 21, and 150 gives 2.5, stored as 2.
-                hours = Convert.ToInt32(Single.Parse(a(a.Length - 1)) / 60.0).ToString
+                hours = Convert.ToInt32(Single.Parse(words(words.Length - 1)) / 60.0).ToString
                 Me.SetStatisticValue("HoursPoweredCount", hours)
             End If
         Next

@@ -221,15 +221,15 @@ Partial Public Class IxtaRelSO
                     ' "@bold_10", then "@bold_12", then the last listed font containing "@bold_".
                     If Me.currentFont.Contains("_") Then
                         Dim fontName As String = Me.currentFont.Split("_")(1)
-                        Dim text = "@bold_"
-                        If Not currentSequence.enabled Then text = "@normal_"
-                        Dim transitionFontString As String = text + fontName
-                        Dim targetFontString As String = text & 12
+                        Dim prefix = "@bold_"
+                        If Not currentSequence.enabled Then prefix = "@normal_"
+                        Dim transitionFontString As String = prefix + fontName
+                        Dim targetFontString As String = prefix & 12
                         Dim found As Integer = -1
                         Dim foundTarget As Integer = -1
                         Dim foundGeneric As Integer = -1
                         For index As Integer = 0 To Me.FontTypefaceList.Length - 1 Step 1
-                            If Me.FontTypefaceList(index).Contains(text) Then foundGeneric = index
+                            If Me.FontTypefaceList(index).Contains(prefix) Then foundGeneric = index
                             If Me.FontTypefaceList(index).Equals(targetFontString) Then foundTarget = index
                             If Me.FontTypefaceList(index).Equals(transitionFontString) Then
                                 found = index

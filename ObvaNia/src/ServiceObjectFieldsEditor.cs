@@ -570,9 +570,9 @@ namespace ObvaNia
                         deviceNode.SetAttribute("Enabled", "yes");
                         deviceNode.SetAttribute("PnP", "no");
                         child.AppendChild(deviceNode);
-                        XmlElement LogicalDevNameNode = xmlDoc.CreateElement(string.Empty, "LogicalName", string.Empty);
-                        LogicalDevNameNode.SetAttribute("Name", logicalDeviceNameTextBox.Text);
-                        deviceNode.AppendChild(LogicalDevNameNode);
+                        XmlElement logicalDeviceNameNode = xmlDoc.CreateElement(string.Empty, "LogicalName", string.Empty);
+                        logicalDeviceNameNode.SetAttribute("Name", logicalDeviceNameTextBox.Text);
+                        deviceNode.AppendChild(logicalDeviceNameNode);
 
                         foreach (KeyValuePair<string, Control> prop in propertyControlDictionary)
                         {
