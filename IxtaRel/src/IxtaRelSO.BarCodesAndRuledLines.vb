@@ -357,8 +357,6 @@ Partial Public Class IxtaRelSO
             ' The tick is stamped both before and after the output, so the recorded time is when
             ' this output finished.
             timeOfLastInLine = Environment.TickCount
-        Catch e As Exception
-            Throw
         Finally
             If Not AsyncMode Then
                 asyncModeMutex.ReleaseMutex()
@@ -539,8 +537,6 @@ Partial Public Class IxtaRelSO
             ' that the next output follows the lines.
             If inLineAndTransaction Then TransactionPagePosition = TransactionPageSize.Height
             timeOfLastInLine = Environment.TickCount
-        Catch e As Exception
-            Throw
         Finally
             If Not AsyncMode Then
                 asyncModeMutex.ReleaseMutex()

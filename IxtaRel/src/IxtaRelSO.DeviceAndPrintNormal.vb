@@ -446,9 +446,6 @@ Partial Public Class IxtaRelSO
 
             MyBase.PrintTwoNormal(stations, data1, data2)
 
-        Catch e As Exception
-            Throw
-
         Finally
             If Not AsyncMode Then
                 asyncModeMutex.ReleaseMutex()
@@ -725,8 +722,6 @@ Partial Public Class IxtaRelSO
                 Me.PrintNormal(station, savedString)
             End If
 
-        Catch e As Exception
-            Throw
         Finally
             If Not AsyncMode Then
                 asyncModeMutex.ReleaseMutex()

@@ -180,8 +180,6 @@ Partial Public Class IxtaRelSO
                 End Try
             End If
             timeOfLastInLine = System.Environment.TickCount
-        Catch exc As Exception
-            Throw
         Finally
             'Release Mutex or Increment OutputID
             If Not AsyncMode Then
@@ -315,8 +313,6 @@ Partial Public Class IxtaRelSO
             ElseIf inPageMode Then
                 PageModePrint(PageModePrintControl.Normal)
             End If
-        Catch exc As Exception
-            Throw
         Finally
             'Release Mutex or Increment OutputID
             If Not AsyncMode Then

@@ -26,8 +26,6 @@ Partial Public Class IxtaRelSO
                 context = Me.incrementAndGetOutputIDSemaphored()
             End If
             MyBase.MarkFeed(type)
-        Catch ex As Exception
-            Throw
         Finally
             If AsyncMode = False Then
                 Me.asyncModeMutex.ReleaseMutex()
@@ -124,9 +122,6 @@ Partial Public Class IxtaRelSO
                 Me.DirectIO(3, 0, Me.lastD200)
             End If
 
-
-        Catch ex As Exception
-            Throw
 
         Finally
             If AsyncMode = False Then
