@@ -158,7 +158,6 @@ Partial Public Class IxtaRelSO
                     script.AddBarCode(data, X, Y, "@codabar", CStr(widthDots), CStr(heightLDS2), labelsOFF, "", thisBarCodesRotation, "")
                 ElseIf symbology = BarCodeSymbology.Code128 Then
                     newData = LDS2POSBarCodeConverter.Code128HumanReadable(data)
-                    Dim len As Integer = CInt(data.Length - (data.Length - data.Replace("{", "").Length) * 2 + (data.Length - data.Replace("{{", "").Length) * 3 / 2)
                     Dim text As String = LDS2POSBarCodeConverter.POSToLDS2Code128(data)
                     Dim moduleDots As Single = LDS2POSUnitConverter.POSToDots(width, MapMode) / LDS2POSBarCodeConverter.DotsOfCode128Data(data)
                     heightLDS2 = LDS2POSUnitConverter.ToLDS2Units(Me, height)
@@ -169,7 +168,6 @@ Partial Public Class IxtaRelSO
                     ' Otherwise no barcode is added, but newData is still set, so its text can
                     ' still be printed.
                     If data.StartsWith("{A") Or data.StartsWith("{B") Or data.StartsWith("{C") Then
-                        Dim len As Integer = CInt(data.Length - (data.Length - data.Replace("{", "").Length) * 2 + (data.Length - data.Replace("{{", "").Length) * 3 / 2)
                         Dim text As String = LDS2POSBarCodeConverter.POSToLDS2Code128(data)
                         Dim moduleDots As Single = LDS2POSUnitConverter.POSToDots(width, MapMode) / LDS2POSBarCodeConverter.DotsOfCode128Data(data)
                         heightLDS2 = LDS2POSUnitConverter.ToLDS2Units(Me, height)

@@ -86,23 +86,6 @@ Partial Public Class IxtaRelSO
                 End Try
                 Try
                     'update distance covered for transaction printing
-                    Dim d200Command As String = ""
-                    Dim cutterEnabled = False
-                    Dim dnList As List(Of String) = Me.script.GetDNlist()
-                    Dim i As Integer = 0
-                    While i <= dnList.Count - 1
-                        If dnList(i).StartsWith("^D200)") = True Then
-                            d200Command = dnList(i)
-                        ElseIf dnList(i).StartsWith("^D740)") = True Then
-                            Dim d740Value As String = dnList(i).Split(")")(1)
-                            If d740Value.Contains("0") Then
-                                cutterEnabled = False
-                            Else
-                                cutterEnabled = True
-                            End If
-                        End If
-                        i = i + 1
-                    End While
                     ' distanceCovered accumulates each finished transaction's page height,
                     ' including the extension above.
                     Me.distanceCovered += Me.TransactionPageSize.Height
