@@ -48,10 +48,9 @@ Partial Public Class IxtaRelSO
         Me.Properties.CapRecBitmap = True
         Me.Properties.CapRecBold = True
         Me.Properties.CapRecCartridgeSensor = 0
-        Me.Properties.CapRecColor = PrinterColors.Primary  ' indicate only the basic
+        Me.Properties.CapRecColor = PrinterColors.Primary  ' indicate only the basic printer color is supported.
 
         ' No support for any colors except default.
-        ' printer color is supported.
         Me.Properties.CapRecDHigh = True
         Me.Properties.CapRecDWide = True
         Me.Properties.CapRecDWideDHigh = True

@@ -186,11 +186,11 @@ Partial Public Class IxtaRelSO
                 ElseIf (currentSequence.terminator = "rvC") Then
                     ' With text following, only that text prints reversed and the previous setting
                     ' returns. With none, the new setting stays for later output.
-                    Dim tempReverseVideo As Boolean = Me.reverseVideo
+                    Dim oldReverseVideoSetting As Boolean = Me.reverseVideo
                     Me.reverseVideo = currentSequence.enabled
                     If (currentSequence.dataAfterTerminator.Length > 0) Then
                         Me.PrintNormal(Microsoft.PointOfService.PrinterStation.Receipt, currentSequence.dataAfterTerminator)
-                        Me.reverseVideo = tempReverseVideo
+                        Me.reverseVideo = oldReverseVideoSetting
                     End If
 
                 ElseIf (currentSequence.terminator = "bC") Then

@@ -407,9 +407,9 @@ Partial Public Class IxtaRelSO
     Public Function incrementAndGetOutputIDSemaphored() As Integer
         outputIDMutex.WaitOne()
         OutputIdVal = OutputIdVal + 1
-        Dim temp As Integer = OutputIdVal
+        Dim newOutputId As Integer = OutputIdVal
         outputIDMutex.ReleaseMutex()
-        Return temp
+        Return newOutputId
     End Function
 
     Private dpiVal As Single
