@@ -104,7 +104,6 @@ Partial Public Class IxtaRelSO
 
                 ElseIf data = 2 AndAlso outputLength > -1 Then
 
-                    Dim requestingWaiting As Boolean = True
                     Dim newLineCount As Integer = 0
                     Dim effectiveTimeout As Integer = 1000
 
